@@ -1,0 +1,82 @@
+Imports System.Threading
+Imports System.Runtime.InteropServices
+
+''' <summary>
+''' Reads driver events from a message queue on its own thread; OnDeviceEvent is raised on that
+''' thread, not on a UI thread.
+''' </summary>
+Friend Class DeviceInput
+
+#Region "declarations"
+    Private thInput As Thread = Nothing
+    Private hmsq_queue_read As IntPtr
+    Private pto_event_ptr As IntPtr
+    Private inp_th_running As Boolean = True
+    Private disposed As Boolean = False
+#End Region
+
+#Region "events"
+
+    Friend Event OnDeviceEvent(ByVal DevEvent As DeviceEvent)
+
+#End Region
+
+
+    Private Sub InputProc()
+        Dim msg_flags As Integer
+        While inp_th_running
+            ' Timeout -1 waits indefinitely; on a failed read it sleeps 10 ms so the loop does not
+            ' spin.
+            If NativeMethods.ReadMsgQueue(hmsq_queue_read, pto_event_ptr, 148, msg_flags, -1, 0) = True Then
+                Dim DevEvent As DeviceEvent = DeviceEvent.FromIntPtr(pto_event_ptr)
+                If DevEvent IsNot Nothing Then
+                    RaiseEvent OnDeviceEvent(DevEvent)
+                End If
+            Else
+                Thread.Sleep(10)
+            End If
+
+        End While
+    End Sub
+
+    Public Sub New()
+        ' 148 must equal cbMaxMessage and the read size, since each message is copied into this
+        ' buffer.
+        pto_event_ptr = Marshal.AllocHGlobal(148)
+        Dim pjq As New MSGQUEUEOPTIONS()
+        pjq.dwSize = Marshal.SizeOf(pjq)
+        pjq.dwFlags = 0
+        pjq.dwMaxMessages = 64
+        pjq.cbMaxMessage = 148
+        pjq.bReadAccess = True
+        hmsq_queue_read = NativeMethods.CreateMsgQueue(Nothing, pjq)
+        If hmsq_queue_read = IntPtr.Zero Then Throw New Exception("Could not create message queue")
+        ' Hands the queue to the driver, which writes its events into it.
+        DriverAPI.RegisterIO(hmsq_queue_read, 0)
+        thInput = New Thread(AddressOf InputProc)
+        thInput.IsBackground = True
+        thInput.Priority = ThreadPriority.Highest
+        thInput.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Unregister first so no more events arrive, then close the queue to end the blocking read;
+    ''' the buffer is freed last because the thread writes into it.
+    ''' </summary>
+    Public Sub Dispose()
+        If Not disposed Then
+            DriverAPI.UnregisterIO()
+            inp_th_running = False
+            NativeMethods.CloseMsgQueue(hmsq_queue_read)
+            If Not thInput.Join(1000) Then
+                thInput.Abort()
+            End If
+            Marshal.FreeHGlobal(pto_event_ptr)
+            hmsq_queue_read = Nothing
+            disposed = True
+        End If
+    End Sub
+
+
+
+End Class

@@ -1,0 +1,974 @@
+Imports System
+Imports System.Runtime.InteropServices
+Imports VarioLib.NativeMethods
+Imports VarioLib.NativeStructures
+Imports VarioLib.NativeConstants
+Imports Microsoft.WindowsCE.Forms
+
+'***********************************************************************
+'<summary>
+'Provides low level access to device
+'</summary>
+'***********************************************************************
+Public Class DriverAPI
+
+    ''' <summary>
+    ''' The driver handle is opened once, the first time this class is touched, and every call
+    ''' below shares it. Nothing in this class closes it.
+    ''' </summary>
+    Private Shared drvHnd As IntPtr = CreateFile("VAU1:", GENERIC_READ Or GENERIC_WRITE, _
+        FILE_SHARE_READ Or FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, IntPtr.Zero)
+
+    ''' <summary>
+    ''' Everything here is Shared, so the constructor is private and no instances are made.
+    ''' </summary>
+    Private Sub New()
+    End Sub
+
+    #Region "IO registration (low level API)"
+    
+    '***********************************************************************
+    '<summary>
+    'Registers application for receiving messages from driver
+    '</summary>
+    '***********************************************************************
+
+    Friend Shared Sub RegisterIO(ByVal MsgQueue As IntPtr, ByVal Options As Integer)
+        
+        Dim pParamStructPtr As IntPtr
+        'create an instance of the PARAM structure
+        Dim pStruct As REGISTER_IO_PARAMS
+        pStruct.msg_queue = MsgQueue
+        pStruct.options = Options
+        'Instantiate the structure
+        Dim StructSize As Integer = Marshal.SizeOf(pStruct)
+        ' The buffer is freed in Finally whether or not the call succeeds.
+        pParamStructPtr = Marshal.AllocHGlobal(StructSize)
+        Dim success As Boolean
+        Try
+            ' The driver receives the queue handle and options through this unmanaged copy,
+            ' not the managed structure.
+            Marshal.StructureToPtr(pStruct, pParamStructPtr, False)
+            'Call device io control
+            success = DeviceIoControl(DriverAPI.drvHnd, 2, pParamStructPtr, _
+                    StructSize, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+        Catch ex As Exception
+
+        Finally
+            Marshal.FreeHGlobal(pParamStructPtr)
+
+        End Try
+
+    End Sub
+
+    '***********************************************************************
+    '<summary>
+    'Unregisters application from receiving messages from driver
+    '</summary>
+    '***********************************************************************
+    Friend Shared Sub UnregisterIO()
+        ' Unregistering sends no buffers in either direction.
+        DeviceIoControl(DriverAPI.drvHnd, 3, _
+                 IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+
+    End Sub
+
+    #End Region
+
+    #Region "Low level API"
+
+    '***********************************************************************
+    '<summary>
+    'Department and device information
+    '</summary>
+    '***********************************************************************
+    Friend Shared ReadOnly Property DeviceInfo() As DEVICE_INFO_PARAMS
+        Get
+            Dim DevInfo As DEVICE_INFO_PARAMS
+            ' Department and device data come back in one structure from ioctl 1.
+            DevInfo = GetStructVal(Of DEVICE_INFO_PARAMS)(1)
+            Return DevInfo
+        End Get
+
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Serial number
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property DeviceSerialNumber() As Byte()
+        Get
+            Return GetStructVal(Of DEVICE_SERIAL_NUMBER)(789).Value
+
+        End Get
+        Set(ByVal value As Byte())
+            Dim SerialNum As New DEVICE_SERIAL_NUMBER
+            ' The driver field is exactly 8 bytes. Array.Copy takes 8 bytes from value, so a
+            ' longer array is cut to its first 8 and a shorter one makes Array.Copy throw.
+            SerialNum.Value = New Byte() {0, 0, 0, 0, 0, 0, 0, 0}
+            ' Size carries the marshalled size of the whole structure, not the length of the
+            ' byte array.
+            SerialNum.Size = Runtime.InteropServices.Marshal.SizeOf(SerialNum)
+            Array.Copy(value, 0, SerialNum.Value, 0, SerialNum.Value.Length)
+            SetStructVal(790, SerialNum)
+        End Set
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'PCB serial number
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property PCBSerialNumber() As Byte()
+        Get
+            Return GetStructVal(Of PCB_SERIAL_NUMBER)(791).Value
+
+        End Get
+        Set(ByVal value As Byte())
+            Dim SerialNumPCB As New PCB_SERIAL_NUMBER
+            ' This follows the same 8-byte rule as DeviceSerialNumber: extra bytes are
+            ' dropped, and fewer than 8 throws from Array.Copy.
+            SerialNumPCB.Value = New Byte() {0, 0, 0, 0, 0, 0, 0, 0}
+            SerialNumPCB.Size = Runtime.InteropServices.Marshal.SizeOf(SerialNumPCB)
+            Array.Copy(value, 0, SerialNumPCB.Value, 0, SerialNumPCB.Value.Length)
+            SetStructVal(792, SerialNumPCB)
+        End Set
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Read EEPROM
+    '</summary>
+    '***********************************************************************
+    Friend Shared Function ReadEERPOM() As Byte()
+        
+        Dim EEP As New EEPROM_DATA
+        ' The EEPROM image is read into a 1024-byte array.
+        EEP.Value = New Byte(1023) {}
+        
+        Dim pStructPtr As IntPtr = IntPtr.Zero
+        Try
+            Dim StructSize, ioctl As Integer
+            StructSize = Marshal.SizeOf(EEP)
+            pStructPtr = Marshal.AllocHGlobal(StructSize)
+            ioctl = 799
+            Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, ioctl, _
+                    IntPtr.Zero, 0, pStructPtr, StructSize, IntPtr.Zero, IntPtr.Zero)
+
+            If success Then
+                ' Bytes are copied only after a successful call. A failure throws, and Finally
+                ' still frees the buffer.
+                Marshal.Copy(pStructPtr, EEP.Value, 0, StructSize)
+                Return EEP.Value
+            Else
+                Throw New Exception(String.Format("DeviceIoControl failed for ioctl: {0}", ioctl))
+            End If
+        Catch ex As Exception
+
+            ' The bare Throw keeps the original stack trace. The catch exists only so the
+            ' Finally runs.
+            Throw
+        Finally
+            Marshal.FreeHGlobal(pStructPtr)
+        End Try
+
+    End Function
+
+    #End Region
+
+    #Region "Vibration motor power"
+
+    '***********************************************************************
+    '<summary>
+    'Vibration motor power
+    '</summary>
+    '***********************************************************************
+
+    Friend Shared Property MotorPower() As Boolean
+        Get
+            ' POWER_PARAMS is the same on/off structure used by the power signals and the
+            ' battery discharge calls.
+            Return GetStructVal(Of POWER_PARAMS)(1790).Value
+        End Get
+        Set(ByVal value As Boolean)
+            Dim power As New POWER_PARAMS
+            power.Value = value
+            SetStructVal(1791, power)
+        End Set
+    End Property
+
+
+
+    #End Region
+
+    #Region "Power signals"
+    ''' <summary>
+    ''' The result starts as a default POWER_PARAMS. If the driver call fails or throws, the
+    ''' signal reads as False rather than raising an error.
+    ''' </summary>
+    Private Shared Function GetSignalLevel(ByVal IOCTL As Integer) As Boolean
+        Dim Result As New POWER_PARAMS()
+        Dim pStructPtr As IntPtr
+        Dim StructSize As Integer = Marshal.SizeOf(Result)
+        pStructPtr = Marshal.AllocHGlobal(StructSize)
+        Try
+            Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, IOCTL, _
+                        IntPtr.Zero, _
+                        0, pStructPtr, StructSize, IntPtr.Zero, IntPtr.Zero)
+
+            If success Then
+                ' The structure is replaced only on success. Otherwise the default Value is
+                ' returned.
+                Result = CType(Marshal.PtrToStructure(pStructPtr, Result.GetType), POWER_PARAMS)
+            End If
+        Catch ex As Exception
+
+
+        Finally
+            Marshal.FreeHGlobal(pStructPtr)
+        End Try
+
+        Return Result.Value
+    End Function
+
+
+    ''' <summary>
+    ''' The ioctl here is input-only: the level is passed in and nothing is read back.
+    ''' </summary>
+    Private Shared Function SetSignalLevel(ByVal IOCTL As Integer, ByVal Value As Boolean) As Boolean
+        Dim Power As New POWER_PARAMS()
+        Power.Value = Value
+        Dim pStructPtr As IntPtr
+        Dim StructSize As Integer = Marshal.SizeOf(Power)
+        pStructPtr = Marshal.AllocHGlobal(StructSize)
+
+        Try
+            Marshal.StructureToPtr(Power, pStructPtr, False)
+            Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, IOCTL, _
+                 pStructPtr, _
+                 StructSize, _
+                 IntPtr.Zero, _
+                 0, _
+                 IntPtr.Zero, _
+                 IntPtr.Zero)
+
+        Catch ex As Exception
+
+        Finally
+            Marshal.FreeHGlobal(pStructPtr)
+        End Try
+
+    End Function
+    
+    '***********************************************************************
+    '<summary>
+    'Signal for the braille display power
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property BrailleDisplayPower() As Boolean
+        Get
+
+        End Get
+        Set(ByVal value As Boolean)
+            SetSignalLevel(1026, value)
+        End Set
+
+    End Property
+    '***********************************************************************
+    '<summary>
+    'Signal for the mute control of the audio output
+    '</summary>
+    '***********************************************************************
+    Friend Shared WriteOnly Property AudioMute() As Boolean
+        Set(ByVal value As Boolean)
+            SetSignalLevel(1546, value)
+
+        End Set
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Signal for the power of the usb host
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property USBHostPower() As Boolean
+        Get
+            ' USB host power is read with 1548 and set with 1549.
+            Return GetSignalLevel(1548)
+        End Get
+        Set(ByVal value As Boolean)
+            SetSignalLevel(1549, value)
+
+        End Set
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Signal for the power of the bluetooth
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property BluetoothPower() As Boolean
+        Get
+            ' Bluetooth power is read with 4104 and set with 4105.
+            Return GetSignalLevel(4104)
+
+        End Get
+        Set(ByVal value As Boolean)
+            SetSignalLevel(4105, value)
+
+        End Set
+
+    End Property
+    
+    #End Region
+
+
+    #Region "System power"
+
+    '***********************************************************************
+    '<summary>
+    'Shut down the device
+    '</summary>
+    '***********************************************************************
+    Friend Shared Sub ShutDown()
+        Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, 4097, IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+
+    End Sub
+
+    '***********************************************************************
+    '<summary>
+    'Restarts the device
+    '</summary>
+    '***********************************************************************
+    Friend Shared Sub Restart(ByVal Timeout As Integer, Optional ByVal RecoveryMode As Boolean = False)
+        Dim success As Boolean
+        If RecoveryMode Then
+            ' Recovery mode and a normal restart differ only in the ioctl code: 4099 against
+            ' 4098.
+            success = DeviceIoControl(DriverAPI.drvHnd, 4099, _
+                                      IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+        Else
+            success = DeviceIoControl(DriverAPI.drvHnd, 4098, _
+                                      IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+        End If
+    End Sub
+
+
+    '***********************************************************************
+    '<summary>
+    'Puts the device to suspend state
+    '</summary>
+    '***********************************************************************
+
+    Friend Shared Sub Suspend()
+
+        ' This goes through the operating system's power manager rather than the driver
+        ' handle. No device name is passed.
+        SetSystemPowerState(0, PM_POWER_STATE.POWER_STATE_SUSPEND, 4096)
+
+    End Sub
+
+
+    '***********************************************************************
+    '<summary>
+    'Inacctivity ON timeout
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property SystemPowerTimeout() As Integer
+        Get
+            ' A failed read returns -1 instead of throwing, so callers must treat -1 as
+            ' unknown rather than as a timeout.
+            Try
+                Return GetStructVal(Of Integer)(4095)
+            Catch ex As Exception
+                Return -1
+
+            End Try
+        End Get
+        Set(ByVal value As Integer)
+            ' A failed write is dropped here, and the caller gets no exception.
+            Try
+                SetStructVal(4096, value)
+            Catch ex As Exception
+               
+
+            End Try
+
+        End Set
+    End Property
+
+
+    #End Region
+
+    #Region "Braille display"
+
+    '***********************************************************************
+    '<summary>
+    'The braille calibration data
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property BrailleCalibrationData() As Braille.BrailleCalibrationInfo
+        Get
+            Dim result As Braille.BrailleCalibrationInfo
+            ' Reading uses ioctl 793 and writing uses 794. The driver structure is copied
+            ' field by field into the public calibration type.
+            Dim calData As BRAILLE_CALIBRATION_DATA = GetStructVal(Of BRAILLE_CALIBRATION_DATA)(793)
+            result.ValueFor160V = calData.Calibration_160V
+            result.ValueFor200V = calData.Calibration_200V
+            result.Pressure = calData.DotsPressure
+            result.Calibrated = calData.Calibrated
+            Return result
+
+        End Get
+        Set(ByVal value As Braille.BrailleCalibrationInfo)
+            Dim calData As New BRAILLE_CALIBRATION_DATA
+            ' Size is set to the marshalled size of the structure before anything else is
+            ' filled in.
+            calData.Size = Marshal.SizeOf(calData)
+            ' CByte throws an OverflowException for values outside 0 to 255 under default
+            ' integer checking. Calibration values must therefore fit in one byte each.
+            calData.Calibration_160V = CByte(value.ValueFor160V)
+            calData.Calibration_200V = CByte(value.ValueFor200V)
+            calData.DotsPressure = CByte(value.Pressure)
+            calData.Calibrated = CByte(value.Calibrated)
+            SetStructVal(794, calData)
+
+        End Set
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Dots pressure
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property BrailleDotPressure() As Integer
+        Get
+            ' Reading uses 1034 and writing uses 1035, each with the value wrapped in
+            ' BRAILLE_DOT_STRENGTH.
+            Return GetStructVal(Of BRAILLE_DOT_STRENGTH)(1034).Value
+        End Get
+        Set(ByVal value As Integer)
+            Dim pressure As New BRAILLE_DOT_STRENGTH
+            pressure.Value = value
+            SetStructVal(1035, pressure)
+        End Set
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Outputs a Brlscreen
+    '</summary>
+    '***********************************************************************
+    Friend Shared Sub BrailleOutput(ByVal Dots As Byte(), ByVal text As String, Optional ByVal Async As Boolean = True)
+
+        ' The driver always receives 40 cells. Longer input is cut to 40, and shorter input
+        ' leaves the rest zero. For example, 32 dots leaves cells 32 to 39 at zero.
+        Dim brailleData As New BRAILLE_DATA
+        brailleData.dots = New Byte(39) {}
+        Array.Copy(Dots, 0, brailleData.dots, 0, Math.Min(Dots.Length, 40))
+        brailleData.text = text
+
+
+        'set / get our IOCTL codes and allocate some memory
+        Dim pParamStructPtr As IntPtr = IntPtr.Zero
+        Dim bResult As Boolean
+        Try
+            Dim StructSize As Integer = System.Runtime.InteropServices.Marshal.SizeOf(brailleData)
+            pParamStructPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(StructSize)
+            System.Runtime.InteropServices.Marshal.StructureToPtr(brailleData, pParamStructPtr, True)
+            ' The two modes differ only in the ioctl code: 1056 when Async is True, 1040
+            ' otherwise.
+            If Async Then
+                bResult = DeviceIoControl(DriverAPI.drvHnd, 1056, _
+                    pParamStructPtr, _
+                    StructSize, _
+                    IntPtr.Zero, _
+                    0, _
+                    IntPtr.Zero, _
+                    IntPtr.Zero)
+            Else
+                bResult = DeviceIoControl(DriverAPI.drvHnd, 1040, _
+                    pParamStructPtr, _
+                    StructSize, _
+                    IntPtr.Zero, _
+                    0, _
+                    IntPtr.Zero, _
+                    IntPtr.Zero)
+            End If
+
+        Catch ex As Exception
+
+        Finally
+            ' The pointer is still Zero when SizeOf or AllocHGlobal throws, so only a real
+            ' allocation is freed.
+            If pParamStructPtr <> IntPtr.Zero Then
+                Marshal.FreeHGlobal(pParamStructPtr)
+            End If
+        End Try
+    End Sub
+
+    #End Region
+
+    #Region "Keys"
+
+    '***********************************************************************
+    '<summary>
+    'Mode switch is ON?
+    '</summary>
+    '***********************************************************************
+    Friend Shared ReadOnly Property ModeSwitchON() As Boolean
+        Get
+            Dim result As Integer = GetStructVal(Of Integer)(2016)
+            ' Any nonzero driver value counts as on. A failed read throws from GetStructVal
+            ' instead of reporting off.
+            If result <> 0 Then
+                Return True
+            Else
+                Return False
+            End If
+
+        End Get
+
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Lock swich is ON?
+    '</summary>
+    '***********************************************************************
+    Friend Shared ReadOnly Property LockSwitchOn() As Boolean
+        Get
+            Dim result As Integer = GetStructVal(Of Integer)(2017)
+            ' Any nonzero driver value counts as on, the same as the mode switch.
+            If result <> 0 Then
+                Return True
+            Else
+                Return False
+            End If
+
+        End Get
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Gets a device keys
+    '</summary>
+    '***********************************************************************
+    Friend Shared ReadOnly Property Keys() As Byte()
+        Get
+            ' The device key state is read through ioctl 8 and returned as raw bytes.
+            Return GetStructVal(Of DEV_KEYS)(8).Keys
+
+        End Get
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Sets key ranslation for a category
+    '</summary>
+    '***********************************************************************
+    Friend Shared Sub SetKeyMap(ByVal cat As KeyMapping.KeyCategory, ByVal map As Integer())
+        ' The driver always receives a 64-entry map. actualMapLength tells it how many entries
+        ' are real.
+        Dim keyMap As New KEY_MAP
+        keyMap.map = CType(Array.CreateInstance(GetType(Integer), 64), Integer())
+        Array.Copy(map, 0, keyMap.map, 0, Math.Min(map.Length, 64))
+        keyMap.keyCat = cat
+        ' For example, a 10-entry map is sent as entries 0 to 9, with 10 to 63 left zero and
+        ' actualMapLength set to 10. Entries beyond 64 are dropped.
+        keyMap.actualMapLength = Math.Min(map.Length, 64)
+        SetStructVal(17, keyMap)
+
+
+    End Sub
+
+    '***********************************************************************
+    '<summary>
+    'Gets keys map for a category
+    '</summary>
+    '***********************************************************************
+    Friend Shared Function GetKeyMap(ByVal cat As KeyMapping.KeyCategory) As Integer()
+        Dim keyMap As New KEY_MAP
+        keyMap.keyCat = cat
+        keyMap.map = CType(Array.CreateInstance(GetType(Integer), 64), Integer())
+        ' actualMapLength goes in as the buffer capacity, 64, and comes back as the real map
+        ' length.
+        keyMap.actualMapLength = keyMap.map.Length
+        GetStructVal(Of KEY_MAP)(16, keyMap)
+        ' The 64-slot array is cut down to the length the driver reports. For example, if the
+        ' driver reports 12, the caller gets 12 entries.
+        Array.Resize(keyMap.map, keyMap.actualMapLength)
+        Return keyMap.map
+
+    End Function
+
+    '***********************************************************************
+    '<summary>
+    'Gets/sets the thumb keys map
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property ThumbKeyMapping() As KeyMapping.ThumbKeyMap
+        Get
+
+            ' The thumb key map is wrapped in THUMB_KEY_MAP. Reading uses 18 and writing uses
+            ' 19.
+            Return GetStructVal(Of THUMB_KEY_MAP)(18).map
+
+        End Get
+        Set(ByVal value As KeyMapping.ThumbKeyMap)
+            Dim map As New THUMB_KEY_MAP
+            map.map = value
+            SetStructVal(19, map)
+        End Set
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Defines the debounce time for the keys
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property KeysDebounceTime() As UInteger
+        Get
+            ' The driver reads the debounce time as a raw UInteger through 4113 and writes it
+            ' through 4114.
+            Return GetStructVal(Of UInteger)(4113)
+        End Get
+        Set(ByVal value As UInteger)
+            SetStructVal(4114, value)
+        End Set
+    End Property
+    #End Region
+
+    #Region "Battery"
+
+    '***********************************************************************
+    '<summary>
+    'Gets all battery parameters
+    '</summary>
+    '***********************************************************************
+    Friend Shared ReadOnly Property BatteryParameters() As BATTERY_PARAMS
+        Get
+            ' Every battery field comes back from a single ioctl, 2049.
+            Dim batParams As BATTERY_PARAMS = GetStructVal(Of BATTERY_PARAMS)(2049)
+            Return batParams
+
+        End Get
+    End Property
+
+    '***********************************************************************
+    '<summary>
+    'Forces the battery to discharge
+    '</summary>
+    '***********************************************************************
+    Friend Shared Sub BatteryStartDischarge()
+
+        ' Start and stop share ioctl 1551 and differ only in Value: True starts the forced
+        ' discharge.
+        Dim val As New POWER_PARAMS
+        val.Value = True
+        SetStructVal(1551, val)
+    End Sub
+
+    '***********************************************************************
+    '<summary>
+    'Stops forced battery discharge
+    '</summary>
+    '***********************************************************************
+
+    Friend Shared Sub BatteryStopDischarge()
+        ' False on the same ioctl 1551 ends the forced discharge.
+        Dim val As New POWER_PARAMS
+        val.Value = False
+        SetStructVal(1551, val)
+
+
+    End Sub
+    #End Region
+
+    #Region "Braille display mode low level class"
+    ''' <summary>
+    ''' This groups the braille display mode ioctls, 2305 to 2310, behind shared members.
+    ''' </summary>
+    Friend Class BrailleDisplayModeLow
+        Public Shared Sub Start(ByVal value As BRLDISP_MODE_SETUP)
+            ' The setup structure is passed to the driver as given.
+            SetStructVal(2305, value)
+        End Sub
+
+        Public Shared Sub [Stop]()
+            ' Stopping needs no buffers in either direction.
+            DeviceIoControl(drvHnd, 2306, _
+                            IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+        End Sub
+
+        Public Shared ReadOnly Property Status() As BRLDISP_MODE_STATUS
+            Get
+                Dim result As BRLDISP_MODE_STATUS = GetStructVal(Of BRLDISP_MODE_STATUS)(2307)
+                Return result
+            End Get
+
+        End Property
+
+        ''' <summary>
+        ''' Given a channel, this returns the Bluetooth address mapped to it.
+        ''' </summary>
+        Public Shared Function GetDeviceMap(ByVal channel As BrailleDisplayMode.Channels) As Long
+            Dim pParamStructPtr As IntPtr = IntPtr.Zero
+            Try
+                Dim pStruct As New BRLDISP_MODE_DEV_MAP
+                pStruct.UserChannel = channel
+                Dim StructSize As Integer = Marshal.SizeOf(pStruct)
+                pParamStructPtr = Marshal.AllocHGlobal(StructSize)
+
+                Marshal.StructureToPtr(pStruct, pParamStructPtr, True)
+
+                ' This ioctl takes no input buffer. The channel written into the output buffer
+                ' just above is what the driver looks up, and it answers with the matching
+                ' Bluetooth address.
+                If Not DeviceIoControl(drvHnd, 2309, IntPtr.Zero, _
+                             0, pParamStructPtr, StructSize, IntPtr.Zero, _
+                             IntPtr.Zero) Then
+                    Throw New Exception("Could not get device map")
+
+                End If
+
+                ' The result is read back from the same buffer that carried the query.
+                pStruct = CType(Marshal.PtrToStructure(pParamStructPtr, GetType(BRLDISP_MODE_DEV_MAP)), BRLDISP_MODE_DEV_MAP)
+
+                Return pStruct.BTAddress
+
+
+
+            Catch ex As Exception
+
+                Throw
+
+            Finally
+                ' The pointer stays Zero if SizeOf or AllocHGlobal throws, so only a real
+                ' allocation is freed.
+                If (pParamStructPtr <> IntPtr.Zero) Then
+                    Marshal.FreeHGlobal(pParamStructPtr)
+                End If
+            End Try
+
+        End Function
+
+       
+
+        ''' <summary>
+        ''' The same ioctl 2309 runs in the other direction here. The address is filled and the
+        ''' channel is None, so the driver returns the channel mapped to that address.
+        ''' </summary>
+        Public Shared Function GetDeviceMap(ByVal address As Long) As BrailleDisplayMode.Channels
+            Dim pParamStructPtr As IntPtr = IntPtr.Zero
+            Try
+                Dim pStruct As New BRLDISP_MODE_DEV_MAP
+                pStruct.UserChannel = BrailleDisplayMode.Channels.None
+                pStruct.SwapChannels = 0
+                pStruct.BTAddress = address
+                Dim StructSize As Integer = Marshal.SizeOf(pStruct)
+                pParamStructPtr = Marshal.AllocHGlobal(StructSize)
+
+                Marshal.StructureToPtr(pStruct, pParamStructPtr, True)
+
+                If Not DeviceIoControl(drvHnd, 2309, IntPtr.Zero, _
+                             0, pParamStructPtr, StructSize, IntPtr.Zero, _
+                             IntPtr.Zero) Then
+                    Throw New Exception("Could not get device map")
+
+                End If
+
+                pStruct = CType(Marshal.PtrToStructure(pParamStructPtr, GetType(BRLDISP_MODE_DEV_MAP)), BRLDISP_MODE_DEV_MAP)
+
+                Return pStruct.UserChannel
+
+
+            Catch ex As Exception
+
+                Throw
+            Finally
+                If (pParamStructPtr <> IntPtr.Zero) Then
+                    Marshal.FreeHGlobal(pParamStructPtr)
+                End If
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' This stores a channel-to-address mapping, plus the swap flag, through ioctl 2310.
+        ''' </summary>
+        Public Shared Sub SetDeviceMap(ByVal chan As BrailleDisplayMode.Channels, ByVal address As Long, ByVal swapChannels As Boolean)
+            Dim pParamStructPtr As IntPtr = IntPtr.Zero
+            Try
+                Dim pStruct As New BRLDISP_MODE_DEV_MAP
+                pStruct.UserChannel = chan
+                pStruct.SwapChannels = 0
+                pStruct.BTAddress = address
+                ' SwapChannels goes to the driver as 0 or 1, never as a .NET Boolean.
+                If swapChannels Then
+                    pStruct.SwapChannels = 1
+                End If
+
+                Dim StructSize As Integer = Marshal.SizeOf(pStruct)
+                pParamStructPtr = Marshal.AllocHGlobal(StructSize)
+
+                Marshal.StructureToPtr(pStruct, pParamStructPtr, True)
+
+                If Not DeviceIoControl(drvHnd, 2310, pParamStructPtr, _
+                             StructSize, IntPtr.Zero, 0, IntPtr.Zero, _
+                             IntPtr.Zero) Then
+                    Throw New Exception("Could not set device map")
+
+                End If
+
+            Catch ex As Exception
+
+                Throw
+            Finally
+                If (pParamStructPtr <> IntPtr.Zero) Then
+                    Marshal.FreeHGlobal(pParamStructPtr)
+                End If
+            End Try
+        End Sub
+    End Class
+    #End Region
+
+    #Region "Braille emulation mode"
+
+    '***********************************************************************
+    '<summary>
+    'Gets/sets the dev emulation mode
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property DeviceEmulationMode() As BrailleDisplayMode.DeviceEmulationMode
+        Get
+            ' The enum is marshalled as its underlying integer. Reading uses 4106 and writing
+            ' uses 4107.
+            Dim res As BrailleDisplayMode.DeviceEmulationMode = GetStructVal(Of BrailleDisplayMode.DeviceEmulationMode)(4106)
+
+            Return res
+
+        End Get
+        Set(ByVal value As BrailleDisplayMode.DeviceEmulationMode)
+            SetStructVal(4107, value)
+
+        End Set
+    End Property
+
+    #End Region
+
+    #Region "Bluetooth"
+
+    '***********************************************************************
+    '<summary>
+    'BT name
+    '</summary>
+    '***********************************************************************
+    Friend Shared Property BTName() As String
+        Get
+            ' The name travels inside BT_NAME. Reading uses 4102 and writing uses 4103.
+            Return GetStructVal(Of BT_NAME)(4102).Name
+
+
+        End Get
+        Set(ByVal value As String)
+            Dim btNameData As New BT_NAME
+            btNameData.Name = value
+            SetStructVal(4103, btNameData)
+
+        End Set
+    End Property
+    #End Region
+
+    #Region "Low level"
+
+    ''' <summary>
+    ''' This is the generic read. The buffer is output-only and sized from T, and a failed call
+    ''' throws with the ioctl number in the message. Across this class each setter's ioctl is
+    ''' the getter's plus one, for example 789 and 790 or 4102 and 4103.
+    ''' </summary>
+    Private Shared Function GetStructVal(Of T As Structure)(ByVal ioctl As Integer) As T
+
+        Dim pStructPtr As IntPtr = IntPtr.Zero
+        Try
+            Dim StructSize As Integer = Marshal.SizeOf(GetType(T))
+            pStructPtr = Marshal.AllocHGlobal(StructSize)
+
+            Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, ioctl, _
+                    IntPtr.Zero, 0, pStructPtr, StructSize, IntPtr.Zero, IntPtr.Zero)
+
+            If success Then
+                Return CType(Marshal.PtrToStructure(pStructPtr, GetType(T)), T)
+            Else
+                Throw New Exception(String.Format("DeviceIoControl failed for ioctl: {0}", ioctl))
+            End If
+        Catch ex As Exception
+
+            Throw
+        Finally
+            Marshal.FreeHGlobal(pStructPtr)
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' Unlike the plain getter, this writes st into the buffer before the call. The driver can
+    ''' then read input fields such as a key category from the output buffer before it
+    ''' overwrites them. On success st is replaced with what the driver returned.
+    ''' </summary>
+    Private Shared Sub GetStructVal(Of T As Structure)(ByVal ioctl As Integer, ByRef st As T)
+        Dim pStructPtr As IntPtr = IntPtr.Zero
+        Try
+            Dim StructSize As Integer = Marshal.SizeOf(GetType(T))
+            pStructPtr = Marshal.AllocHGlobal(StructSize)
+            ' This seeding step is what carries keyCat into GetKeyMap. Without it the driver
+            ' would see an empty category.
+            Marshal.StructureToPtr(st, pStructPtr, True)
+            Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, ioctl, _
+                    IntPtr.Zero, 0, pStructPtr, StructSize, IntPtr.Zero, IntPtr.Zero)
+
+            If success Then
+                st = CType(Marshal.PtrToStructure(pStructPtr, GetType(T)), T)
+            Else
+                Throw New Exception(String.Format("DeviceIoControl failed for ioctl: {0}", ioctl))
+            End If
+        Catch ex As Exception
+            Throw
+        Finally
+            Marshal.FreeHGlobal(pStructPtr)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' This is the generic write. The buffer is input-only, sized from T, and a failed call
+    ''' throws. It frees the buffer in Finally on both paths.
+    ''' </summary>
+    Public Shared Sub SetStructVal(Of T As Structure)(ByVal ioctl As Integer, ByVal val As T)
+        Dim pStructPtr As IntPtr = IntPtr.Zero
+        Try
+            Dim StructSize As Integer = Marshal.SizeOf(GetType(T))
+            pStructPtr = Marshal.AllocHGlobal(StructSize)
+            Dim i As Integer
+            ' The buffer is zeroed before the structure is written into it. Padding and any
+            ' bytes the marshaller skips then reach the driver as zero instead of leftover
+            ' heap contents.
+            For i = 0 To StructSize - 1
+                Marshal.WriteByte(pStructPtr, i, CByte(0))
+            Next
+            Marshal.StructureToPtr(val, pStructPtr, True)
+            Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, ioctl, _
+                pStructPtr, _
+                 StructSize, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+            If Not success Then
+                Throw New Exception(String.Format("DeviceIoControl failed for ioctl: {0}", ioctl))
+            End If
+        Catch ex As Exception
+            Throw
+        Finally
+
+            Marshal.FreeHGlobal(pStructPtr)
+        End Try
+    End Sub
+    #End Region
+
+End Class
