@@ -138,6 +138,7 @@ Public Class Braille
     End Sub
 
     Public Overrides Sub ClearDisplay()
+        ClearDots()
     End Sub
 
     Public Overrides Sub UpdateDots(Optional ByVal Async As Boolean = False)

@@ -34,8 +34,8 @@ Friend Class DeviceEvent
 
 		Try
 			ev.hdr = Marshal.PtrToStructure(evPtr, GetType(NativeStructures.EVENT_HEADER))
-			' The payload starts right after the header. ToInt32 assumes 32-bit addresses.
-			Dim t As New IntPtr(evPtr.ToInt32 + Marshal.SizeOf(GetType(NativeStructures.EVENT_HEADER)))
+			' The payload starts right after the header.
+			Dim t As New IntPtr(evPtr.ToInt64 + Marshal.SizeOf(GetType(NativeStructures.EVENT_HEADER)))
 
 			' For an id not listed here, Data stays Nothing while Id and TimeStamp are still
 			' filled.

@@ -45,7 +45,7 @@ Friend Class DeviceInputEx
                 Dim evt As Integer = m.WParam.ToInt32
                 Dim p As Integer = m.LParam.ToInt32
                 Select Case evt
-                    Case NativeConstants.ConnectionEvents.DBT_DEVICEARRIVAL, NativeConstants.ConnectionEvents.DBT_DEVICEREMOVECOMPLETE
+                    Case NativeConstants.DBT_DEVICEARRIVAL, NativeConstants.DBT_DEVICEREMOVECOMPLETE
                         Try
                             ' Only device type 3, read at offset 4, is reported; its name is a
                             ' UTF-16 string starting at byte 12.
@@ -54,7 +54,7 @@ Friend Class DeviceInputEx
                                 Case 3
                                     Dim pDevName As New IntPtr(m.LParam.ToInt64 + 12)
                                     Dim DevName As String = Marshal.PtrToStringUni(pDevName)
-                                    If evt = NativeConstants.ConnectionEvents.DBT_DEVICEARRIVAL Then
+                                    If evt = NativeConstants.DBT_DEVICEARRIVAL Then
                                         RaiseEvent OnPortChange(True, DevName)
                                     Else
                                         RaiseEvent OnPortChange(False, DevName)

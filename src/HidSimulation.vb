@@ -86,11 +86,17 @@ Public Class HidSimulation
     Public Sub SimulationBegin(ByRef keys As List(Of Byte()), Optional ByVal simDelay As Integer = 40)
         If Not BrailleDisplayMode.Running Then Return
         If keys Is Nothing Then Return
+        isRunning = True
+        _simDelay = simDelay
+        percent = 0
+        keysBuffer = keys
+        thread = New Threading.Thread(AddressOf SimulationThread)
+        thread.Start()
     End Sub
 
     ''' <summary>
-    ''' Order matters: begin is posted before connecting, and done only after the buffer is cleared
-    ''' and isRunning is reset.
+    ''' Order matters: begin is posted before connecting, and done only after the buffer is cleared,
+    ''' isRunning is reset and the connection is closed.
     ''' </summary>
     Private Sub SimulationThread()
         Dim m As Message
@@ -102,6 +108,7 @@ Public Class HidSimulation
         keysBuffer.Clear()
         keysBuffer = Nothing
         SimulationStop()
+        StopHidConnection()
 
         m = Message.Create(Me.Hwnd, MSG_HID_SIM_DONE, IntPtr.Zero, IntPtr.Zero)
         MessageWindow.PostMessage(m)
@@ -191,11 +198,11 @@ Public Class HidSimulation
     Private Sub StatusMessageHandler(ByVal msgID As Integer)
         Dim msg As String = String.Empty
         Select Case msgID
-            Case HId_SimMessageId.HIDSIM_CONNECTING
+            Case NativeStructures.HID_MSG_ID.CONNECTING
                 msg = "CONNECTING"
-            Case HId_SimMessageId.HIDSIM_CONNECTION_ERROR
+            Case NativeStructures.HID_MSG_ID.CONNECTION_ERROR
                 msg = "CONNECTION ERROR"
-            Case HId_SimMessageId.HIDSIM_RETRY_CONNECTING
+            Case NativeStructures.HID_MSG_ID.CONNECTION_RETRY
                 msg = "RETRY CONNECTING, PLEASE WAIT"
             Case Else
                 msg = "UNKNOWN MESSAGE ID"

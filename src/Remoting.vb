@@ -333,6 +333,7 @@ Public Class Remoting
 
         AddHandler Motor.VibrationChanged, New Motor.VibrationChangedEventHandler(AddressOf VibrationChanged)
         AddHandler Clock.OnAlarm, New Clock.OnAlarmEventHandler(AddressOf OnAlarm)
+        AddHandler Power.OnPowerDown, New Power.OnPowerDownEventHandler(AddressOf OnSystemAction)
 
     End Sub
 
@@ -364,6 +365,7 @@ Public Class Remoting
 
         RemoveHandler Motor.VibrationChanged, New Motor.VibrationChangedEventHandler(AddressOf VibrationChanged)
         RemoveHandler Clock.OnAlarm, New Clock.OnAlarmEventHandler(AddressOf OnAlarm)
+        RemoveHandler Power.OnPowerDown, New Power.OnPowerDownEventHandler(AddressOf OnSystemAction)
 
     End Sub
 
