@@ -119,7 +119,7 @@ static void low_free(void *block)
 
 /* ---------------------------------------------------------------- handles */
 
-enum { H_FREE, H_DRIVER, H_QUEUE, H_EVENT };
+enum { H_FREE, H_QUEUE, H_EVENT };
 
 typedef struct {
     unsigned char msgs[QUEUE_LENGTH][EVENT_SIZE];
@@ -608,7 +608,9 @@ static void set_dev_map(const dev_map_t *map)
 
 static void start_watcher(void);
 
-#define DRIVER_HANDLE 1
+/* The driver's handle lies outside the table of the other handles. */
+#define DRIVER_HANDLE MAX_HANDLES
+static int driver_open;
 
 EXPORT HANDLE CreateFile(const WCHAR *name, int access, int share, void *security, int creation, int flags, HANDLE templ)
 {
@@ -616,9 +618,7 @@ EXPORT HANDLE CreateFile(const WCHAR *name, int access, int share, void *securit
     wide_to_ascii(name, ascii, sizeof ascii);
     if (strcmp(ascii, "VAU1:") != 0)
         return INVALID_HANDLE;
-    pthread_mutex_lock(&lock);
-    handles[DRIVER_HANDLE].type = H_DRIVER;
-    pthread_mutex_unlock(&lock);
+    driver_open = 1;
     start_watcher();
     return DRIVER_HANDLE;
 }
@@ -626,7 +626,7 @@ EXPORT HANDLE CreateFile(const WCHAR *name, int access, int share, void *securit
 EXPORT BOOL DeviceIoControl(HANDLE h, int code, void *in, int in_size, void *out, int out_size, int *returned, void *overlapped)
 {
     const int *in_int = in;
-    if (h != DRIVER_HANDLE || handles[h].type != H_DRIVER)
+    if (h != DRIVER_HANDLE || !driver_open)
         return 0;
     if (!in)
         in_size = 0;
