@@ -1,19 +1,11 @@
 #!/usr/bin/env bash
 # Builds VarioLib, its stand-ins and tests, and runs all tests under Mono against the stand-ins.
-# Installs what it needs from Debian's packages and NuGet. Ends with the line "N passed, N failed".
+# setup.sh installs what it needs from Debian's packages, and NuGet restores the packages.
+# Ends with the line "N passed, N failed".
 set -eu
 cd "$(dirname "$0")"
 
-need=""
-command -v mono >/dev/null || need="$need mono-devel"
-command -v xvfb-run >/dev/null || need="$need xvfb xauth"
-[ -d /usr/share/zoneinfo/Europe ] || need="$need tzdata"
-if [ -n "$need" ]; then
-  apt-get update -qq
-  DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
-fi
-# Remoting's PC peer, PPP_PEER, is this machine.
-grep -qiw "PPP_PEER" /etc/hosts || echo "127.0.0.1 PPP_PEER" >> /etc/hosts
+bash setup.sh
 
 # xasrv's build installs it in /varioultra, where Mp3PlayerEx starts it.
 dotnet build stubs/xasrv -nologo -v q
