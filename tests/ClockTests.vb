@@ -39,6 +39,7 @@ Public Class ClockTests
             Threading.Thread.Sleep(2000)
             Assert.Single(seen)
         Finally
+            Clock.CancelAlarm()
             RemoveHandler Clock.OnAlarm, handler
         End Try
     End Sub

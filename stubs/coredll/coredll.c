@@ -383,6 +383,9 @@ static void store_set_int(int code, int value)
 
 /* ---------------------------------------------------------------- events to the queues */
 
+/* BRLDISP_MODE_STATUS, from the channel events that the driver is given. */
+static int brl_connected, brl_current;
+
 /* Puts the event into every registered queue and keeps the device state that it changes. */
 static void deliver(const void *event, int size)
 {
@@ -400,17 +403,12 @@ static void deliver(const void *event, int size)
         } else if (ev[0] == EVID_LOCK_SWITCH_KEY) {
             store_set_int(2017, ev[2]);
         } else if (ev[0] == EVID_BRL_EMU && size >= 24) {
-            int connected = store_int(2307, 0), current = store_int(2307 + 10000, 0);
-            if (ev[2] == BRL_CH_CONNECTED) {
-                connected |= ev[4];
-                current = ev[4];
-            } else if (ev[2] == BRL_CH_DISCONNECTED) {
-                connected &= ~ev[4];
-            } else if (ev[2] == BRL_CH_CHANGED) {
-                current = ev[4];
-            }
-            store_set_int(2307, connected);
-            store_set_int(2307 + 10000, current);
+            if (ev[2] == BRL_CH_CONNECTED)
+                brl_connected |= ev[4];
+            if (ev[2] == BRL_CH_DISCONNECTED)
+                brl_connected &= ~ev[4];
+            if (ev[2] == BRL_CH_CONNECTED || ev[2] == BRL_CH_CHANGED)
+                brl_current = ev[4];
         }
     }
     for (int i = 1; i < MAX_HANDLES; i++) {
@@ -699,10 +697,8 @@ EXPORT BOOL DeviceIoControl(HANDLE h, int code, void *in, int in_size, void *out
         send_event(EVID_BRL_EMU, 4, BRL_STOPPED, 0, 0, 0);
         return 1;
     case 2307: { /* BRLDISP_MODE_STATUS: connected channels, current channel */
-        int status[2];
         pthread_mutex_lock(&lock);
-        status[0] = store_int(2307, 0);
-        status[1] = store_int(2307 + 10000, 0);
+        int status[2] = {brl_connected, brl_current};
         pthread_mutex_unlock(&lock);
         memcpy(out, status, out_size < 8 ? out_size : 8);
         return 1;
@@ -755,7 +751,6 @@ EXPORT BOOL DeviceIoControl(HANDLE h, int code, void *in, int in_size, void *out
         unsigned char serial[12] = {12};
         switch (code) {
         case 18: fallback = 1; break;      /* thumb keys: Normal */
-        case 1790: break;                 /* motor off */
         case 4104: fallback = 1; break;    /* Bluetooth on */
         case 4113: fallback = 30; break;   /* key debounce time, ms */
         case 789:
