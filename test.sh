@@ -10,6 +10,7 @@ bash setup.sh
 # xasrv's build installs it in /varioultra, where Mp3PlayerEx starts it.
 dotnet build stubs/xasrv -nologo -v q
 dotnet build tests -nologo -v q
+dotnet build examples -nologo -v q
 runner="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 
 # The stand-ins' settings: the folders and trace file of this run, and the device's identity.
