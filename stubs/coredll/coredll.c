@@ -21,6 +21,7 @@
 #include <arpa/inet.h>
 #include <ctype.h>
 #include <dirent.h>
+#include <dlfcn.h>
 #include <netinet/in.h>
 #include <pthread.h>
 #include <stdarg.h>
@@ -115,6 +116,23 @@ static void low_free(void *block)
     unsigned char *p = (unsigned char *)block - 16;
     memcpy(&total, p, sizeof total);
     munmap(p, total);
+}
+
+/* The stand-in's own threads run until the process ends, so the library must stay loaded even when
+ * the runtime lets go of it on its way out. */
+static void pin_library_once(void)
+{
+    Dl_info self;
+    if (dladdr((void *)pin_library_once, &self) && self.dli_fname)
+        dlopen(self.dli_fname, RTLD_NOW | RTLD_NODELETE);
+}
+
+static void start_thread(void *(*loop)(void *))
+{
+    static pthread_once_t once = PTHREAD_ONCE_INIT;
+    pthread_t th;
+    pthread_once(&once, pin_library_once);
+    pthread_create(&th, NULL, loop, NULL);
 }
 
 /* ---------------------------------------------------------------- handles */
@@ -481,14 +499,16 @@ typedef struct {
     unsigned char cpu_id[8], boot_sd_cid[16], pcb_sn[8], device_sn[8], bluetooth_mac[8];
 } device_info_t;
 
-/* The serial number that ioctl 789 or 791 gives: a stored one, else the setting's. */
-static void serial_number(int code, const char *name, const char *fallback, unsigned char *value)
+/* The serial number that ioctl 789 (device) or 791 (PCB) gives: a stored one, else the setting's. */
+static void serial_number(int code, unsigned char *value)
 {
     unsigned char stored[12];
     if (store_get(code, stored, sizeof stored))
         memcpy(value, stored + 4, 8);
+    else if (code == 789)
+        setting_text("VARIO_DEVICE_SN", "VU400001", value, 8);
     else
-        setting_text(name, fallback, value, 8);
+        setting_text("VARIO_PCB_SN", "PCB00001", value, 8);
 }
 
 static void device_info(device_info_t *info)
@@ -506,8 +526,8 @@ static void device_info(device_info_t *info)
     info->pc_fw_version = (int)setting("VARIO_FW_VERSION", 0x02050100);
     setting_bytes("VARIO_CPU_ID", "0102030405060708", info->cpu_id, 8);
     setting_bytes("VARIO_SD_CID", "00112233445566778899AABBCCDDEEFF", info->boot_sd_cid, 16);
-    serial_number(791, "VARIO_PCB_SN", "PCB00001", info->pcb_sn);
-    serial_number(789, "VARIO_DEVICE_SN", "VU400001", info->device_sn);
+    serial_number(791, info->pcb_sn);
+    serial_number(789, info->device_sn);
     setting_bytes("VARIO_BT_MAC", "00:12:34:56:78:9A", info->bluetooth_mac, 8);
 }
 
@@ -755,7 +775,7 @@ EXPORT BOOL DeviceIoControl(HANDLE h, int code, void *in, int in_size, void *out
         case 4113: fallback = 30; break;   /* key debounce time, ms */
         case 789:
         case 791:
-            serial_number(code, code == 789 ? "VARIO_DEVICE_SN" : "VARIO_PCB_SN", code == 789 ? "VU400001" : "PCB00001", serial + 4);
+            serial_number(code, serial + 4);
             memcpy(out, serial, out_size < 12 ? out_size : 12);
             break;
         }
@@ -951,8 +971,8 @@ EXPORT BOOL CeRunAppAtTime(const WCHAR *app, const SYSTEMTIME *st)
         }
     }
     if (!alarm_thread_started) {
-        pthread_t th;
-        alarm_thread_started = pthread_create(&th, NULL, alarm_loop, NULL) == 0;
+        alarm_thread_started = 1;
+        start_thread(alarm_loop);
     }
     pthread_mutex_unlock(&lock);
     return slot >= 0;
@@ -1165,8 +1185,7 @@ static void *watch_loop(void *arg)
 
 static void start_watch_loop(void)
 {
-    pthread_t th;
-    pthread_create(&th, NULL, watch_loop, NULL);
+    start_thread(watch_loop);
 }
 
 static void start_watcher(void)
