@@ -2,6 +2,7 @@ Imports System.Runtime.InteropServices
 Imports Xunit
 
 Public Class BrailleTests
+    Inherits StandInTest
 
     Private Shared ReadOnly Blank As Char = ChrW(&H2800)
 

@@ -4,6 +4,7 @@ Imports System.Runtime.InteropServices
 Imports Xunit
 
 Public Class ClockTests
+    Inherits StandInTest
 
     <DllImport("coredll")>
     Private Shared Function SetTimeZoneInformation(ByVal tzi() As Byte) As Boolean

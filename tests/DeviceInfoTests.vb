@@ -1,6 +1,7 @@
 Imports Xunit
 
 Public Class DeviceInfoTests
+    Inherits StandInTest
 
     ''' <summary>
     ''' The identity that the test command (test.sh) gives the stand-in through its settings.

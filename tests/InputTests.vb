@@ -3,6 +3,7 @@ Imports System.IO
 Imports Xunit
 
 Public Class InputTests
+    Inherits StandInTest
 
     ''' <summary>
     ''' Releases all keys, so that the next key event is a change.

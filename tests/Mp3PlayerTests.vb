@@ -3,6 +3,7 @@ Imports System.IO
 Imports Xunit
 
 Public Class Mp3PlayerTests
+    Inherits StandInTest
 
     ''' <summary>
     ''' Writes 40 frames of MPEG 1 Layer III at 128 kbit/s and 44100 Hz, stereo: about one second.

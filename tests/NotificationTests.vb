@@ -3,6 +3,7 @@ Imports System.IO
 Imports Xunit
 
 Public Class NotificationTests
+    Inherits StandInTest
 
     <Fact>
     Public Sub StorageCardFolderRaisesOnMediaChanged()

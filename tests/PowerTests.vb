@@ -3,6 +3,7 @@ Imports System.Runtime.InteropServices
 Imports Xunit
 
 Public Class PowerTests
+    Inherits StandInTest
 
     <DllImport("coredll", CharSet:=CharSet.Unicode)>
     Private Shared Function CreateEvent(ByVal attributes As IntPtr, ByVal manualReset As Boolean, ByVal initialState As Boolean, ByVal name As String) As IntPtr

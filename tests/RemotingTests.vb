@@ -4,6 +4,7 @@ Imports System.Text
 Imports Xunit
 
 Public Class RemotingTests
+    Inherits StandInTest
 
     ''' <summary>
     ''' The PC peer's side of the link: UTF-16 JSON both ways.

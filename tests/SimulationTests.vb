@@ -3,6 +3,7 @@ Imports System.Runtime.InteropServices
 Imports Xunit
 
 Public Class SimulationTests
+    Inherits StandInTest
 
     ''' <summary>
     ''' BRLDISP_MODE_DEV_MAP: a channel and the Bluetooth address mapped to it.
@@ -42,6 +43,7 @@ Public Class SimulationTests
             SendEvent(NativeConstants.DRV_EVENT_ID.EVID_BRL_EMU, NativeConstants.BRLDISP_MODE_EVID.BRLDISP_MODE_CH_CONNECTED, 0, BluetoothChannel)
             Assert.True(WaitFor(Function() seen.Count = 2))
             StopDisplayMode()
+            Assert.True(WaitFor(Function() seen.Count = 3))
 
             Assert.Equal(New String() {"started 4 Phone", "connected 4 True Phone", "stopped"}, seen.ToArray())
         Finally
@@ -108,8 +110,11 @@ Public Class SimulationTests
             Assert.True(WaitFor(Function() seen.Contains("done") AndAlso seen.Contains("status CONNECTING")))
             StopDisplayMode()
 
-            Assert.Equal("begin", seen.First())
-            Assert.Contains("progress 67", seen)
+            ' The status comes through the input window, in no set order with the simulation's own.
+            Dim own As String() = seen.Where(Function(e) Not e.StartsWith("status")).ToArray()
+            Assert.Equal("begin", own.First())
+            Assert.Equal("done", own.Last())
+            Assert.Contains("progress 67", own)
             Assert.Equal(New String() {"hid: connect", "hid report: 00 00 04 00 00 00 00 00", "hid report: 00 00 00 00 00 00 00 00", "hid: disconnect"},
                          TraceSince(mark).Where(Function(l) l.StartsWith("hid")))
             Assert.False(simulation.IsSimulationRunning)

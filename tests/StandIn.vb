@@ -62,3 +62,14 @@ Friend Module StandIn
     End Function
 
 End Module
+
+''' <summary>
+''' The base of the test classes. The runner's thread runs no message loop, so it must not become a
+''' WinForms UI thread: Motor's Control would install a synchronization context there, and the
+''' library's windows made later on that thread would wait for a loop that never runs.
+''' </summary>
+Public MustInherit Class StandInTest
+    Shared Sub New()
+        Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
+    End Sub
+End Class
