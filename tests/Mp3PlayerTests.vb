@@ -6,7 +6,7 @@ Public Class Mp3PlayerTests
     Inherits StandInTest
 
     ''' <summary>
-    ''' Writes 40 frames of MPEG 1 Layer III at 128 kbit/s and 44100 Hz, stereo: about one second.
+    ''' Writes 80 frames of MPEG 1 Layer III at 128 kbit/s and 44100 Hz, stereo: about two seconds.
     ''' </summary>
     Private Shared Function WriteMp3() As String
         Dim file As String = Path.Combine(Path.GetTempPath(), "vario-test.mp3")
@@ -15,7 +15,7 @@ Public Class Mp3PlayerTests
         frame(1) = &HFB
         frame(2) = &H90
         Using s As New FileStream(file, FileMode.Create)
-            For i As Integer = 1 To 40
+            For i As Integer = 1 To 80
                 s.Write(frame, 0, frame.Length)
             Next
         End Using
@@ -31,20 +31,28 @@ Public Class Mp3PlayerTests
         AddHandler player.OnStateChanged, Sub(state) seen.Enqueue(state.ToString())
         AddHandler player.OnVolumeChanged, Sub(volume) seen.Enqueue("volume " & volume)
         AddHandler player.OnPlayerError, Sub(err) seen.Enqueue(err.ToString())
+        AddHandler player.OnTimeCode, Sub(secs, ms) seen.Enqueue(String.Format("time {0} {1}", secs, ms))
         Assert.True(WaitFor(Function() seen.Contains("volume 100")))
 
-        player.Play(file)
-        Assert.True(WaitFor(Function() seen.Contains("Playing")))
+        ' With nothing loaded a pause answers nothing; a paused player sends no time codes.
         player.Pause()
-        Assert.True(WaitFor(Function() seen.Contains("Paused")))
+        player.Play(file)
+        Assert.True(WaitFor(Function() seen.Contains("time 1 1000")))
+        player.Pause()
+        Threading.Thread.Sleep(1500)
         player.Resume()
-        player.Stop()
         Assert.True(WaitFor(Function() seen.Contains("Stopped")))
+        player.SeekToTime(99)
+        Assert.True(WaitFor(Function() seen.Count = 9))
+        player.Play(file)
+        player.Stop()
         player.Volume = 40
         player.Play(file & ".missing")
         Assert.True(WaitFor(Function() seen.Contains("CannotStartPlayback")))
 
-        Assert.Equal(New String() {"volume 100", "info 1s 128kbit/s 2ch 44100Hz", "Playing", "Paused", "Playing", "Stopped", "volume 40", "CannotStartPlayback"}, seen.ToArray())
+        Dim played As String = "info 2s 128kbit/s 2ch 44100Hz"
+        Assert.Equal(New String() {"volume 100", played, "Playing", "time 1 1000", "Paused", "Playing", "time 2 2000", "Stopped", "time 2 2000",
+                                   played, "Playing", "Stopped", "volume 40", "CannotStartPlayback"}, seen.ToArray())
 
         ' The server's window is gone once the player is disposed.
         Dim server As String = player.Hwnd.ToInt64() & " 0"

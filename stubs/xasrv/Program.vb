@@ -1,7 +1,8 @@
 ' Stand-in for the device's MP3 player server, xasrv (see README.md). Mp3PlayerEx starts it with its
 ' window's handle and "0"; it opens a window whose Text is its command line, takes the player's
 ' commands and posts back to that handle the notifications that Mp3PlayerEx handles, computed from
-' the file's first MP3 frame header and its size. It plays no sound.
+' the file's first MP3 frame header and its size and from the player's state and position: a time
+' code each second while it plays, and Stopped at the end of the file. It plays no sound.
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Microsoft.WindowsCE.Forms
@@ -22,6 +23,7 @@ Module Program
         Private Const WM_SETTEXT As Integer = &HC
         Private Const WM_QUIT As Integer = &H12
         Private Const WM_COPYDATA As Integer = &H4A
+        Private Const WM_TIMER As Integer = &H113
         Private Const UM_PAUSE As Integer = &H8001
         Private Const UM_RESUME As Integer = &H8002
         Private Const UM_STOP As Integer = &H8003
@@ -36,6 +38,7 @@ Module Program
         Private Const PLAYING As Integer = 0
         Private Const PAUSED As Integer = 1
         Private Const STOPPED As Integer = 2
+        Private Const NOTHING_LOADED As Integer = -1
         Private Const CANNOT_START_PLAYBACK As Integer = 0
 
         ' Layer III bit rates in kbit/s by index, for MPEG 1 and for MPEG 2 and 2.5.
@@ -44,9 +47,17 @@ Module Program
         Private Shared ReadOnly SampleRates() As Integer = {44100, 48000, 32000}
 
         Private ReadOnly client As IntPtr
+        Private ReadOnly clock As Threading.Timer
+        Private state As Integer = NOTHING_LOADED
+        Private duration As Integer
+        Private position As Integer
 
+        ''' <summary>
+        ''' While it plays, each second is a WM_TIMER to this window, handled in turn with the commands.
+        ''' </summary>
         Public Sub New(ByVal client As IntPtr)
             Me.client = client
+            clock = New Threading.Timer(Sub(s) MessageWindow.PostMessage(Message.Create(Hwnd, WM_TIMER, IntPtr.Zero, IntPtr.Zero)), Nothing, Threading.Timeout.Infinite, 1000)
         End Sub
 
         Protected Overrides Sub WndProc(ByRef m As Message)
@@ -54,20 +65,42 @@ Module Program
                 Case WM_SETTEXT
                     Play(Marshal.PtrToStringAnsi(m.LParam))
                 Case UM_PAUSE
-                    Notify(XA_STATE_CHANGED, PAUSED)
+                    If state = PLAYING Then SetState(PAUSED)
                 Case UM_RESUME
-                    Notify(XA_STATE_CHANGED, PLAYING)
+                    If state = PAUSED Then SetState(PLAYING)
                 Case UM_STOP
-                    Notify(XA_STATE_CHANGED, STOPPED)
+                    If state <> NOTHING_LOADED Then SetState(STOPPED)
                 Case UM_SEEK
-                    Notify(XA_TIME_CODE, m.WParam.ToInt32(), m.WParam.ToInt32() * 1000)
+                    If state <> NOTHING_LOADED Then
+                        position = Math.Max(0, Math.Min(m.WParam.ToInt32(), duration))
+                        Notify(XA_TIME_CODE, position, position * 1000)
+                    End If
+                Case WM_TIMER
+                    If state = PLAYING Then
+                        If position < duration Then
+                            position += 1
+                            Notify(XA_TIME_CODE, position, position * 1000)
+                        End If
+                        If position >= duration Then SetState(STOPPED)
+                    End If
                 Case UM_SET_VOL
                     Notify(XA_VOLUME, m.WParam.ToInt32())
                 Case UM_SET_BAL
                     Notify(XA_BALANCE, m.WParam.ToInt32())
                 Case WM_QUIT
+                    clock.Dispose()
                     quit.Set()
             End Select
+        End Sub
+
+        ''' <summary>
+        ''' The clock runs while the player plays; a stop takes the position back to the start.
+        ''' </summary>
+        Private Sub SetState(ByVal value As Integer)
+            state = value
+            If value = STOPPED Then position = 0
+            clock.Change(If(value = PLAYING, 1000, Threading.Timeout.Infinite), 1000)
+            Notify(XA_STATE_CHANGED, value)
         End Sub
 
         Private Sub Notify(ByVal msg As Integer, ByVal wParam As Integer, Optional ByVal lParam As Integer = 0)
@@ -76,7 +109,7 @@ Module Program
 
         ''' <summary>
         ''' Sends the Info block (duration in seconds, bit rate in kbit/s, channels, frequency in Hz)
-        ''' as WM_COPYDATA, then the state Playing; a missing file or one that is no MP3 is an error.
+        ''' as WM_COPYDATA, then plays from the start; a missing file or one that is no MP3 is an error.
         ''' </summary>
         Private Sub Play(ByVal file As String)
             Dim info() As Integer = ReadInfo(file)
@@ -84,12 +117,14 @@ Module Program
                 Notify(XA_ERROR, CANNOT_START_PLAYBACK)
                 Return
             End If
+            duration = info(0)
+            position = 0
             Dim block(19) As Byte
             For i As Integer = 0 To 3
                 BitConverter.GetBytes(info(i)).CopyTo(block, 4 + 4 * i)
             Next
             MessageWindow.Post(Message.Create(client, WM_COPYDATA, Hwnd, IntPtr.Zero), MessageWindow.KIND_COPYDATA, block)
-            Notify(XA_STATE_CHANGED, PLAYING)
+            SetState(PLAYING)
         End Sub
 
         ''' <summary>
