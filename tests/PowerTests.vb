@@ -58,15 +58,18 @@ Public Class PowerTests
         Dim seen As New ConcurrentQueue(Of String)
         Dim onWakeUp As Power.OnWakeUpEventHandler = Sub(source, t) seen.Enqueue("wake-up " & source.ToString())
         Dim onState As Bluetooth.OnStateChangedEventHandler = Sub() seen.Enqueue("bluetooth " & Bluetooth.State.ToString())
+        Dim onPowerDown As Power.OnPowerDownEventHandler = Sub(action, t) seen.Enqueue("power-down " & action.ToString())
         AddHandler Power.OnWakeUp, onWakeUp
         AddHandler Bluetooth.OnStateChanged, onState
+        AddHandler Power.OnPowerDown, onPowerDown
         Try
             Power.Suspend()
-            Assert.True(WaitFor(Function() seen.Count = 2))
-            Assert.Contains("wake-up PowerSwitch", seen)
+            Assert.True(WaitFor(Function() seen.Count = 3))
             Assert.Contains("bluetooth STACK_DOWN", seen)
+            Assert.Equal(New String() {"power-down Suspend", "wake-up PowerSwitch"}, seen.Where(Function(e) e.StartsWith("power") OrElse e.StartsWith("wake")).ToArray())
         Finally
             RemoveHandler Power.OnWakeUp, onWakeUp
+            RemoveHandler Power.OnPowerDown, onPowerDown
             RemoveHandler Bluetooth.OnStateChanged, onState
             Bluetooth.State = Bluetooth.BT_STATE.STACK_UP
         End Try

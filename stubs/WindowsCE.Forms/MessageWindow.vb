@@ -29,6 +29,8 @@ Namespace Microsoft.WindowsCE.Forms
         ''' </summary>
         Public Sub New()
             receiver = New System.Net.Sockets.UdpClient(New System.Net.IPEndPoint(System.Net.IPAddress.Loopback, 0))
+            ' A receive ends after a second at the most, so that the runtime can end the process.
+            receiver.Client.ReceiveTimeout = 1000
             Hwnd = New IntPtr(CType(receiver.Client.LocalEndPoint, System.Net.IPEndPoint).Port)
             context = System.Threading.SynchronizationContext.Current
             System.IO.Directory.CreateDirectory(WindowFolder)

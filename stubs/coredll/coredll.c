@@ -790,8 +790,10 @@ EXPORT BOOL DeviceIoControl(HANDLE h, int code, void *in, int in_size, void *out
 
 EXPORT int SetSystemPowerState(const WCHAR *state, int flags, int options)
 {
-    if (flags & 0x200000) { /* POWER_STATE_SUSPEND, followed by the wake-up as the device comes back */
+    /* POWER_STATE_SUSPEND: as on the device, the call returns once it has slept (a second) and woken. */
+    if (flags & 0x200000) {
         power_action(ACTION_SUSPEND, "suspend");
+        sleep(1);
         trace("power: wake-up");
         send_event(EVID_SYSTEM_NOTIFICATION, 2, 11, 1); /* NOTIFICATION_EVENT_WAKEUP, PowerSwitch */
     }
