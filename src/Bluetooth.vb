@@ -1,8 +1,8 @@
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' The Bluetooth stack: its power, the devices that the driver's Bluetooth events name, and pairing
-''' through the system's Bluetooth library (btdrt).
+''' The Bluetooth stack: its power, the devices that the driver's Bluetooth events name or an inquiry
+''' finds, and pairing through the system's Bluetooth library (btdrt).
 ''' </summary>
 Public Class Bluetooth
 
@@ -44,6 +44,9 @@ Public Class Bluetooth
     Private Shared Function BthPairRequest(ByRef pba As Long, ByVal cPinLength As Integer, ByVal ppin() As Byte) As Integer
     End Function
     <DllImport("btdrt", CharSet:=CharSet.Unicode)> _
+    Private Shared Function BthPerformInquiry(ByVal LAP As Integer, ByVal length As Byte, ByVal num_responses As Byte, ByVal cBuffer As Integer, ByRef pcDiscoveredDevices As Integer, <Out()> ByVal InquiryList() As NativeStructures.BTHINQUIRYRESULT) As Integer
+    End Function
+    <DllImport("btdrt", CharSet:=CharSet.Unicode)> _
     Private Shared Function BthRemoteNameQuery(ByRef pba As Long, ByVal cBuffer As Integer, ByRef pcRequired As Integer, ByVal szString As System.Text.StringBuilder) As Integer
     End Function
 
@@ -52,6 +55,11 @@ Public Class Bluetooth
     Public Shared Event OnDiscoverDevicesComplete(ByVal DevicesInRangeCnt As Integer, ByVal TrustedDevicesInRangeCnt As Integer)
     Public Shared Event OnPairingRequest(ByVal Device As BluetoothDevice)
     Public Shared Event OnPairingComplete(ByVal device As BluetoothDevice, ByVal Result As Boolean)
+
+    ' The general inquiry access code, and an inquiry of 10 x 1.28 s that finds up to 32 devices.
+    Private Const BT_ADDR_GIAC As Integer = &H9E8B33
+    Private Const INQUIRY_LENGTH As Byte = 10
+    Private Const MAX_RESPONSES As Byte = 32
 
     Private Shared ReadOnly deviceList As New Dictionary(Of Long, BluetoothDevice)
 
@@ -98,6 +106,31 @@ Public Class Bluetooth
             RaiseEvent OnDeviceListChanged()
         End If
         RaiseEvent OnPairingComplete(device, result)
+    End Sub
+
+    ''' <summary>
+    ''' Asks the stack for the devices in range and lists them; OnDiscoverDevicesComplete tells how
+    ''' many were found and how many of those are trusted. The inquiry runs on a thread-pool thread.
+    ''' </summary>
+    Public Shared Sub DiscoverDevices()
+        Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf Discover))
+    End Sub
+
+    Private Shared Sub Discover(ByVal state As Object)
+        Dim results(MAX_RESPONSES - 1) As NativeStructures.BTHINQUIRYRESULT
+        Dim found As Integer = 0
+        Dim trusted As Integer = 0
+        If BthPerformInquiry(BT_ADDR_GIAC, INQUIRY_LENGTH, MAX_RESPONSES, results.Length, found, results) <> NativeConstants.ERROR_SUCCESS Then
+            found = 0
+        End If
+        For i As Integer = 0 To found - 1
+            Dim device As BluetoothDevice = ListDevice(results(i).ba)
+            device.InRange = True
+            If device.Trusted Then
+                trusted += 1
+            End If
+        Next
+        RaiseEvent OnDiscoverDevicesComplete(found, trusted)
     End Sub
 
     ''' <summary>

@@ -129,6 +129,37 @@ Public Class PowerTests
     End Sub
 
     <Fact>
+    Public Sub DiscoveryListsTheDevicesInRangeAndCountsTheTrustedOnes()
+        ' A new program, whose list of devices starts empty and stays apart from the other tests'.
+        Assert.Equal("2 1, Phone True, Laptop True; 0 0, Trusted False", InNewProgram(AddressOf DiscoverTwiceAndPair))
+    End Sub
+
+    ''' <summary>
+    ''' Discovers with the Laptop paired, then with the stack down, where it pairs no more.
+    ''' </summary>
+    Private Shared Sub DiscoverTwiceAndPair()
+        Dim seen As New ConcurrentQueue(Of String)
+        AddHandler Bluetooth.OnDiscoverDevicesComplete, Sub(inRange, trusted) seen.Enqueue(inRange & " " & trusted)
+        Try
+            Bluetooth.PairDevice(New Bluetooth.BluetoothDevice(&HA0B0C0D0E0F0L), "0000")
+            Bluetooth.DiscoverDevices()
+            WaitFor(Function() seen.Count = 1)
+            Dim phone As Bluetooth.BluetoothDevice = Bluetooth.Devices(&H1122334455L)
+            Dim laptop As Bluetooth.BluetoothDevice = Bluetooth.Devices(&HA0B0C0D0E0F0L)
+            Dim result As String = String.Format("{0}, {1} {2}, {3} {4}; ", seen.Last(), phone.Name, phone.InRange, laptop.Name, laptop.InRange)
+
+            Bluetooth.State = Bluetooth.BT_STATE.STACK_DOWN
+            Bluetooth.DiscoverDevices()
+            WaitFor(Function() seen.Count = 2)
+            laptop = New Bluetooth.BluetoothDevice(&HA0B0C0D0E0F0L)
+            Bluetooth.PairDevice(laptop, "0000")
+            AppDomain.CurrentDomain.SetData("result", result & seen.Last() & ", Trusted " & laptop.Trusted)
+        Finally
+            Bluetooth.State = Bluetooth.BT_STATE.STACK_UP
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AuthenticationRequestListsTheDeviceAndAsksForPairing()
         Dim seen As New ConcurrentQueue(Of String)
         Dim onRequest As Bluetooth.OnPairingRequestEventHandler = Sub(device) seen.Enqueue("request " & device.Name & " " & device.InRange)

@@ -73,6 +73,13 @@ Public Class RemotingTests
             Assert.Contains("""State"":" & CInt(Bluetooth.State), peer.Expect("Bluetooth.get_State"))
             peer.Command("Battery.get_CurrentState", "null")
             Assert.Contains("""Voltage"":3850", peer.Expect("Battery.get_CurrentState"))
+            ' The discovery lists the devices in range; the other tests expect them unlisted.
+            Dim listed() As Long = Bluetooth.Devices.Keys.ToArray()
+            peer.Command("Bluetooth.DiscoverDevices", "null")
+            Assert.Contains("""DevicesInRangeCnt"":2", peer.Expect("Bluetooth.DiscoverDevices"))
+            For Each address As Long In Bluetooth.Devices.Keys.Except(listed).ToArray()
+                Bluetooth.Devices.Remove(address)
+            Next
 
             peer.Command("Motor.Vibrate", "[false, 100, 50]")
             Assert.Contains("""Started"":true", peer.Expect("Motor_VibrationChanged"))

@@ -1,8 +1,9 @@
 /*
  * Stand-in for Windows CE's coredll (the operating system), for the device's driver behind
- * CreateFile("VAU1:"), and for the Bluetooth library btdrt. The build makes libcoredll.so and
- * libbtdrt.so of it beside VarioLib.dll. It lets the library's own code run and computes its results
- * from what it is given; it does not rebuild the device. README.md lists its settings.
+ * CreateFile("VAU1:"), and for the Bluetooth library btdrt. The build makes libcoredll.so of it
+ * beside VarioLib.dll, and libbtdrt.so, which loads that same libcoredll.so, so that Bluetooth sees
+ * the driver's state. It lets the library's own code run and computes its results from what it is
+ * given; it does not rebuild the device. README.md lists its settings.
  *
  * - Driver: one store for every get/set ioctl pair (the setter is the getter plus one), the device's
  *   identity from VARIO_* settings, the message queues registered with ioctl 2, ioctl 4101 putting
@@ -13,8 +14,9 @@
  *   port arrival and removal from the folder VARIO_PORTS, and FindWindow, SendMessage and
  *   PostMessage through the window scheme of the WindowsCE.Forms stand-in (a window is a UDP port on
  *   127.0.0.1, with a file named by that port holding its title).
- * - Bluetooth: the devices in range from VARIO_BT_DEVICES ("address=name=PIN;..."), pairing when the
- *   PIN matches.
+ * - Bluetooth: the devices in range from VARIO_BT_DEVICES ("address=name=PIN;..."), found by an
+ *   inquiry and named by a name query, pairing when the PIN matches; while the stack is down (the
+ *   Bluetooth power off) each of these answers ERROR_SERVICE_NOT_ACTIVE.
  * Handles are small integers, and blocks handed over by pointer lie below 2 GB, as on the device.
  */
 #define _GNU_SOURCE
@@ -1198,17 +1200,31 @@ static void start_watcher(void)
 
 /* ---------------------------------------------------------------- Bluetooth (btdrt) */
 
-/* Finds the device in VARIO_BT_DEVICES ("address=name=PIN;..."); name and pin may be NULL. */
-static int bt_device(int64_t address, char *name, char *pin)
+#define ERROR_SERVICE_NOT_ACTIVE 1062
+
+/* The stack is up while the Bluetooth power (ioctl 4104) is on. */
+static int bluetooth_up(void)
+{
+    pthread_mutex_lock(&lock);
+    int on = store_int(4104, 1);
+    pthread_mutex_unlock(&lock);
+    return on;
+}
+
+/* Finds a device in VARIO_BT_DEVICES ("address=name=PIN;..."): the one at *address, or with index
+ * 0 or more the one at that place, whose address it gives back; name and pin may be NULL. */
+static int bt_device(int64_t *address, int index, char *name, char *pin)
 {
     const char *s = getenv("VARIO_BT_DEVICES");
     char list[1024], *save = NULL;
+    int i = 0;
     snprintf(list, sizeof list, "%s", s ? s : "");
     for (char *dev = strtok_r(list, ";", &save); dev; dev = strtok_r(NULL, ";", &save)) {
         char *n = strchr(dev, '='), *p = n ? strchr(n + 1, '=') : NULL;
-        if (!p || strtoll(dev, NULL, 16) != address)
+        if (!p || (index >= 0 ? i++ != index : strtoll(dev, NULL, 16) != *address))
             continue;
         *n = *p = 0;
+        *address = strtoll(dev, NULL, 16);
         if (name)
             snprintf(name, 248, "%s", n + 1);
         if (pin)
@@ -1218,10 +1234,31 @@ static int bt_device(int64_t address, char *name, char *pin)
     return 0;
 }
 
+/* BthInquiryResult: the address, class of device, clock offset and page scan modes. */
+typedef struct { int64_t address; unsigned int cod; unsigned short clock_offset; unsigned char modes[3]; } inquiry_result_t;
+
+/* Finds the devices in range, as many as the list and max_responses (0: no limit) take. */
+EXPORT int BthPerformInquiry(unsigned int lap, unsigned char length, unsigned char max_responses, unsigned int size,
+                             unsigned int *found, inquiry_result_t *results)
+{
+    *found = 0;
+    if (!bluetooth_up())
+        return ERROR_SERVICE_NOT_ACTIVE;
+    int64_t address;
+    while (*found < size && (max_responses == 0 || *found < max_responses) && bt_device(&address, (int)*found, NULL, NULL)) {
+        memset(&results[*found], 0, sizeof *results);
+        results[(*found)++].address = address;
+    }
+    return 0;
+}
+
 EXPORT int BthRemoteNameQuery(const int64_t *address, unsigned int size, unsigned int *required, WCHAR *out)
 {
     char name[248];
-    if (!bt_device(*address, name, NULL))
+    int64_t found = *address;
+    if (!bluetooth_up())
+        return ERROR_SERVICE_NOT_ACTIVE;
+    if (!bt_device(&found, -1, name, NULL))
         return 1168; /* ERROR_NOT_FOUND */
     size_t len = strlen(name);
     if (required)
@@ -1234,7 +1271,10 @@ EXPORT int BthRemoteNameQuery(const int64_t *address, unsigned int size, unsigne
 EXPORT int BthPairRequest(const int64_t *address, int pin_length, const unsigned char *pin)
 {
     char expected[17];
-    int ok = bt_device(*address, NULL, expected) && (int)strlen(expected) == pin_length && memcmp(expected, pin, pin_length) == 0;
+    int64_t found = *address;
+    if (!bluetooth_up())
+        return ERROR_SERVICE_NOT_ACTIVE;
+    int ok = bt_device(&found, -1, NULL, expected) && (int)strlen(expected) == pin_length && memcmp(expected, pin, pin_length) == 0;
     trace("bluetooth: pair %012llx %s", (unsigned long long)*address, ok ? "done" : "refused");
     return ok ? 0 : 1244; /* ERROR_NOT_AUTHENTICATED */
 }
