@@ -234,7 +234,8 @@ Public Class DriverAPI
 
 
     ''' <summary>
-    ''' The ioctl here is input-only: the level is passed in and nothing is read back.
+    ''' The ioctl here is input-only: the level is passed in and nothing is read back. Returns
+    ''' whether the driver took it.
     ''' </summary>
     Private Shared Function SetSignalLevel(ByVal IOCTL As Integer, ByVal Value As Boolean) As Boolean
         Dim Power As New POWER_PARAMS()
@@ -242,10 +243,11 @@ Public Class DriverAPI
         Dim pStructPtr As IntPtr
         Dim StructSize As Integer = Marshal.SizeOf(Power)
         pStructPtr = Marshal.AllocHGlobal(StructSize)
+        Dim success As Boolean = False
 
         Try
             Marshal.StructureToPtr(Power, pStructPtr, False)
-            Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, IOCTL, _
+            success = DeviceIoControl(DriverAPI.drvHnd, IOCTL, _
                  pStructPtr, _
                  StructSize, _
                  IntPtr.Zero, _
@@ -258,7 +260,7 @@ Public Class DriverAPI
         Finally
             Marshal.FreeHGlobal(pStructPtr)
         End Try
-
+        Return success
     End Function
     
     '***********************************************************************

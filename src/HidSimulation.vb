@@ -86,6 +86,8 @@ Public Class HidSimulation
     Public Sub SimulationBegin(ByRef keys As List(Of Byte()), Optional ByVal simDelay As Integer = 40)
         If Not BrailleDisplayMode.Running Then Return
         If keys Is Nothing Then Return
+        ' The runs share their state, so a previous run ends before this one starts.
+        If thread IsNot Nothing Then thread.Join()
         isRunning = True
         _simDelay = simDelay
         percent = 0

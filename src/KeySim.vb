@@ -60,6 +60,8 @@ Public Class KeySim
         ' If display mode is not running or dots is Nothing, nothing starts and no events are
         ' raised.
         If (BrailleDisplayMode.Running And (Not dots Is Nothing)) Then
+            ' The runs share their state, so a previous run ends before this one starts.
+            If thread IsNot Nothing Then thread.Join()
             isRunning = True
             _simDelay = simDelay
             percent = 0

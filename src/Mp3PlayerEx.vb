@@ -8,6 +8,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 Public Class Mp3PlayerEx
     Inherits MessageWindow
+    Implements IDisposable
 
     Public Class Range
 
@@ -116,7 +117,7 @@ Public Class Mp3PlayerEx
         ' the window title searched for below.
         Dim srvCmdLine As String = Me.Hwnd.ToInt64().ToString() & " 0"
 
-        Process.Start(sXaSrvPath, srvCmdLine)
+        Dim srv As Process = Process.Start(sXaSrvPath, srvCmdLine)
         Thread.Sleep(100) ' Sleep a little so the process can create the window.
 
         Me.pSrvHnd = IntPtr.Zero
@@ -130,8 +131,12 @@ Public Class Mp3PlayerEx
         Next i
 
         If CInt(Me.pSrvHnd) = 0 Then
+            ' A server that shows no window is not left running.
+            If Not srv.HasExited Then srv.Kill()
+            srv.Dispose()
             Throw New Exception("XASrv window not found!")
         End If
+        srv.Dispose()
 
         Me.oVolRange = New Range(0, 100)
         Me.oBalRange = New Range(0, 100)
@@ -142,7 +147,10 @@ Public Class Mp3PlayerEx
         Balance = 50
     End Sub
 
-    Public Overloads Sub Dispose()
+    ''' <summary>
+    ''' Also what IDisposable.Dispose, and so a Using block, calls.
+    ''' </summary>
+    Public Overloads Sub Dispose() Implements IDisposable.Dispose
         If (CInt(Me.pSrvHnd) <> 0) Then
             PostMsg(Me.pSrvHnd, WM_QUIT, 0, 0)
         End If
@@ -151,8 +159,15 @@ Public Class Mp3PlayerEx
         GC.SuppressFinalize(Me)
     End Sub
 
+    ''' <summary>
+    ''' Runs on the finalizer thread, which does not own the window: it only tells the server to
+    ''' quit, and leaves the window to the base class.
+    ''' </summary>
     Protected Overrides Sub Finalize()
-        Dispose()
+        If (CInt(Me.pSrvHnd) <> 0) Then
+            PostMsg(Me.pSrvHnd, WM_QUIT, 0, 0)
+        End If
+        MyBase.Finalize()
     End Sub
 
     Public Sub Play(ByVal sFile As String)

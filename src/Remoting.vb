@@ -35,6 +35,9 @@ Public Class Remoting
     Private Shared exiting As Boolean
     Private Shared drvAPI As DriverAPI
     Private Shared key_list(9) As Byte
+    'The text read from the peer that is not yet handled as a command
+    Private Shared received As New StringBuilder()
+    Private Shared charDecoder As Decoder = Encoding.Unicode.GetDecoder()
 
     Shared Sub New()
         methodTable = Reflection.ReflectVarioLib()
@@ -130,7 +133,7 @@ Public Class Remoting
         Dim ht As New Hashtable
         ht.Add("Key", Key)
         ht.Add("TimeStamp", TimeStamp)
-        Dim cmdResp As New RemotingCommandResponse("SensorKeys", ht)
+        Dim cmdResp As New RemotingCommandResponse("PowerKey", ht)
         SendResponse(cmdResp)
     End Sub
     Private Shared Sub OnAudio(ByVal AudioFlags As NativeConstants.AUDIO_DATA_FLAGS, ByVal TimeStamp As Long)
@@ -377,14 +380,20 @@ Public Class Remoting
 
         Dim readBuff(BUFF_SIZE) As Byte
         Dim hostEntry As IPHostEntry
-        hostEntry = Dns.GetHostEntry("PPP_PEER")
         Dim ipV4Addr As IPAddress
+        Try
+            hostEntry = Dns.GetHostEntry("PPP_PEER")
 
-        ipV4Addr = GetFirstIpv4Address(hostEntry.AddressList)
+            ipV4Addr = GetFirstIpv4Address(hostEntry.AddressList)
 
-        'Fix for servers having multiple addresses
-        RaiseEvent OnMessage("Trying To Connect")
-        client.Connect(ipV4Addr, SRV_PORT)
+            'Fix for servers having multiple addresses
+            RaiseEvent OnMessage("Trying To Connect")
+            client.Connect(ipV4Addr, SRV_PORT)
+        Catch e As Exception
+            ' No peer to reach ends the link as a lost connection does.
+            SendExitCommand()
+            Return
+        End Try
 
         RaiseEvent OnMessage("Connected")
 
@@ -409,10 +418,21 @@ Public Class Remoting
             SendExitCommand()
             Return
         End Try
+        ' Zero bytes: the peer has closed the connection.
+        If bytesReceived = 0 Then
+            SendExitCommand()
+            Return
+        End If
 
         Try
-            serCmd = System.Text.Encoding.Unicode.GetString(buff, 0, bytesReceived)
-            ParseCommand(serCmd)
+            ' A read may end inside a character or a command, or hold several commands.
+            Dim chars(bytesReceived) As Char
+            received.Append(chars, 0, charDecoder.GetChars(buff, 0, bytesReceived, chars, 0))
+            serCmd = NextCommand()
+            While serCmd IsNot Nothing
+                ParseCommand(serCmd)
+                serCmd = NextCommand()
+            End While
 
         Catch e As Exception
 
@@ -420,6 +440,41 @@ Public Class Remoting
             strm.BeginRead(buff, 0, buff.Length, New AsyncCallback(AddressOf ReadData), buff)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Takes the first whole command out of the text received so far: a JSON object, or all of the
+    ''' text where it starts with no object, as "System Exit" does. Nothing while an object is still
+    ''' incomplete.
+    ''' </summary>
+    Private Shared Function NextCommand() As String
+        Dim text As String = received.ToString()
+        Dim depth As Integer = 0
+        Dim inString As Boolean = False
+        Dim escaped As Boolean = False
+        If Not text.TrimStart().StartsWith("{") Then
+            received.Length = 0
+            Return If(text.Length = 0, Nothing, text)
+        End If
+        For i As Integer = 0 To text.Length - 1
+            If escaped Then
+                escaped = False
+            ElseIf inString Then
+                escaped = (text(i) = "\"c)
+                inString = (text(i) <> """"c)
+            ElseIf text(i) = """"c Then
+                inString = True
+            ElseIf text(i) = "{"c Then
+                depth += 1
+            ElseIf text(i) = "}"c Then
+                depth -= 1
+                If depth = 0 Then
+                    received.Remove(0, i + 1)
+                    Return text.Substring(0, i + 1)
+                End If
+            End If
+        Next
+        Return Nothing
+    End Function
 
     'This will be the parser for the incoming commands
 
@@ -436,13 +491,18 @@ Public Class Remoting
         mi = RetrieveMethodInfoFromHashtable(recCmd)
         If mi IsNot Nothing Then
             Dim retObj As Object = Nothing
-            If recCmd.paramList IsNot Nothing Then
-                'Dispatch call with parameters to object
-                retObj = InvokeWithParameters(recCmd, mi)
-            Else
-                'Call function with no parameters
-                retObj = mi.Invoke(Nothing, Nothing)
-            End If
+            Try
+                If recCmd.paramList IsNot Nothing Then
+                    'Dispatch call with parameters to object
+                    retObj = InvokeWithParameters(recCmd, mi)
+                Else
+                    'Call function with no parameters
+                    retObj = mi.Invoke(Nothing, Nothing)
+                End If
+            Catch ex As Exception
+                SendError(ErrorType.ERROR_UNKNOWN, recCmd)
+                Return
+            End Try
 
             Try
                 If retObj IsNot Nothing Then
@@ -491,6 +551,7 @@ Public Class Remoting
                     Try
                         repeat = CType(recCmd.paramList(0), Boolean)
                     Catch e As Exception
+                        SendError(ErrorType.ERROR_NO_VALUES, recCmd)
                         Return Nothing
                     End Try
 
@@ -519,7 +580,7 @@ Public Class Remoting
                     m = mi.Invoke(Nothing, New Object() {tmpInt})
                     Return m
                 Catch ex As Exception
-
+                    SendError(ErrorType.ERROR_NO_VALUES, recCmd)
                 End Try
 
             Case "SoundChip.set_HeadphonesMute"
@@ -532,7 +593,7 @@ Public Class Remoting
                     m = mi.Invoke(Nothing, New Object() {tmpBool})
                     Return m
                 Catch ex As Exception
-
+                    SendError(ErrorType.ERROR_NO_VALUES, recCmd)
                 End Try
 
                 Return m
@@ -548,7 +609,7 @@ Public Class Remoting
                     m = mi.Invoke(Nothing, Nothing)
                     Return m
                 Catch ex As Exception
-
+                    SendError(ErrorType.ERROR_UNKNOWN, recCmd)
                 End Try
 
             Case "DeviceInfo.get_DeviceSerialNumber"
@@ -561,7 +622,7 @@ Public Class Remoting
                     m = mi.Invoke(Nothing, Nothing)
                     Return m
                 Catch ex As Exception
-
+                    SendError(ErrorType.ERROR_UNKNOWN, recCmd)
                 End Try
 
         End Select
@@ -865,13 +926,17 @@ Public Class Remoting
     End Sub
 
     Private Shared Sub SendData(ByVal message As String)
-        If [String].IsNullOrEmpty(message) Then
+        ' Events that come before the connection have no stream to go to.
+        If [String].IsNullOrEmpty(message) OrElse netStr Is Nothing Then
             Return
         End If
         Try
             Dim bytesMsg As Byte() = Encoding.Unicode.GetBytes(message)
-            netStr.Write(bytesMsg, 0, bytesMsg.Length)
-            netStr.Flush()
+            ' Device events and answers are sent from several threads; one message at a time.
+            SyncLock netStr
+                netStr.Write(bytesMsg, 0, bytesMsg.Length)
+                netStr.Flush()
+            End SyncLock
         Catch e As Exception
             SendExitCommand()
         End Try

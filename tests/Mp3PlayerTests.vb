@@ -59,6 +59,11 @@ Public Class Mp3PlayerTests
         Assert.NotEqual(IntPtr.Zero, Mp3PlayerEx.FindWindow("Dialog", server))
         player.Dispose()
         Assert.True(WaitFor(Function() Mp3PlayerEx.FindWindow("Dialog", server) = IntPtr.Zero))
+        ' So is that of a player that a Using block disposes.
+        Using other As New Mp3PlayerEx()
+            server = other.Hwnd.ToInt64() & " 0"
+        End Using
+        Assert.True(WaitFor(Function() Mp3PlayerEx.FindWindow("Dialog", server) = IntPtr.Zero))
     End Sub
 
 End Class

@@ -23,8 +23,22 @@ Public Class RemotingTests
             stream.Write(data, 0, data.Length)
         End Sub
 
+        Public Function CommandText(ByVal commandString As String, ByVal paramList As String) As String
+            Return "{""IsPersistent"": ""false"", ""CommandString"": """ & commandString & """, ""ParamList"": " & paramList & "}"
+        End Function
+
         Public Sub Command(ByVal commandString As String, ByVal paramList As String)
-            Send("{""IsPersistent"": ""false"", ""CommandString"": """ & commandString & """, ""ParamList"": " & paramList & "}")
+            Send(CommandText(commandString, paramList))
+        End Sub
+
+        ''' <summary>
+        ''' Sends the command in two writes, the first ending inside a character.
+        ''' </summary>
+        Public Sub CommandInTwoWrites(ByVal commandString As String, ByVal paramList As String)
+            Dim data() As Byte = Encoding.Unicode.GetBytes(CommandText(commandString, paramList))
+            stream.Write(data, 0, 41)
+            Threading.Thread.Sleep(200)
+            stream.Write(data, 41, data.Length - 41)
         End Sub
 
         ''' <summary>
@@ -60,9 +74,16 @@ Public Class RemotingTests
         Dim exited As Boolean = False
         Dim onUnknown As Remoting.OnUnknownCommandEventHandler = Sub(command) unknown = command
         Dim onExit As Remoting.OnExitEventHandler = Sub() exited = True
+        Dim early As New List(Of Integer)
+        Dim onKeys As VarioUltraInputEx.OnBrailleKeysEventHandler = Sub(k, t) early.Add(k)
         AddHandler Remoting.OnUnknownCommand, onUnknown
         AddHandler Remoting.OnExit, onExit
+        AddHandler VarioUltraInputEx.OnBrailleKeys, onKeys
         Try
+            ' A key pressed before the peer is connected leaves the link working.
+            SendEvent(NativeConstants.DRV_EVENT_ID.EVID_BRAILLE_KEYS, 5)
+            Assert.True(WaitFor(Function() early.Contains(5)))
+            RemoveHandler VarioUltraInputEx.OnBrailleKeys, onKeys
             Remoting.Start()
             Dim peer As New Peer(listener.AcceptTcpClient())
             Assert.True(WaitFor(Function() Remoting.IsConnected))
@@ -73,6 +94,12 @@ Public Class RemotingTests
             Assert.Contains("""State"":" & CInt(Bluetooth.State), peer.Expect("Bluetooth.get_State"))
             peer.Command("Battery.get_CurrentState", "null")
             Assert.Contains("""Voltage"":3850", peer.Expect("Battery.get_CurrentState"))
+            ' Commands arrive whole however the writes cut them.
+            peer.Send(peer.CommandText("DeviceInfo.get_OSVersion", "null") & peer.CommandText("DeviceInfo.get_DeviceType", "null"))
+            Assert.Contains("""OSVersion"":", peer.Expect("DeviceInfo.get_OSVersion"))
+            Assert.Contains("""DeviceType"":", peer.Expect("DeviceInfo.get_DeviceType"))
+            peer.CommandInTwoWrites("DeviceInfo.get_FirmwareVersion", "null")
+            Assert.Contains("""FWVersion"":""2.5.1""", peer.Expect("DeviceInfo.get_FirmwareVersion"))
             ' The discovery lists the devices in range; the other tests expect them unlisted.
             Dim listed() As Long = Bluetooth.Devices.Keys.ToArray()
             peer.Command("Bluetooth.DiscoverDevices", "null")
@@ -90,6 +117,8 @@ Public Class RemotingTests
             Assert.Contains("""b0"":7", keys)
             Assert.Contains("""b1"":3", keys)
             SendEvent(NativeConstants.DRV_EVENT_ID.EVID_BRAILLE_KEYS, 0)
+            SendEvent(NativeConstants.DRV_EVENT_ID.EVID_POWER_KEY, 1)
+            Assert.Contains("""Key"":true", peer.Expect("PowerKey"))
 
             Remoting.DispatchData("Custom", New Hashtable From {{"Value", 42}})
             Assert.Contains("""Value"":42", peer.Expect("Custom"))
@@ -104,9 +133,42 @@ Public Class RemotingTests
         Finally
             RemoveHandler Remoting.OnUnknownCommand, onUnknown
             RemoveHandler Remoting.OnExit, onExit
+            RemoveHandler VarioUltraInputEx.OnBrailleKeys, onKeys
             Remoting.Stop()
             listener.Stop()
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' In a new program: Remoting starts with no peer listening. Returns whether it ends with OnExit.
+    ''' </summary>
+    Private Shared Sub StartWithNoPeer()
+        Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
+        Dim exited As Boolean = False
+        AddHandler Remoting.OnExit, Sub() exited = True
+        Remoting.Start()
+        AppDomain.CurrentDomain.SetData("result", WaitFor(Function() exited))
+    End Sub
+
+    ''' <summary>
+    ''' In a new program: the peer accepts the connection, then closes it.
+    ''' </summary>
+    Private Shared Sub StartAndLoseThePeer()
+        Windows.Forms.WindowsFormsSynchronizationContext.AutoInstall = False
+        Dim exited As Boolean = False
+        AddHandler Remoting.OnExit, Sub() exited = True
+        Dim listener As New TcpListener(IPAddress.Loopback, 45312)
+        listener.Start()
+        Remoting.Start()
+        listener.AcceptTcpClient().Close()
+        listener.Stop()
+        AppDomain.CurrentDomain.SetData("result", WaitFor(Function() exited))
+    End Sub
+
+    <Fact>
+    Public Sub LinkEndsWithOnExitWhenThePeerIsMissingOrCloses()
+        Assert.Equal(True, InNewProgram(AddressOf StartWithNoPeer))
+        Assert.Equal(True, InNewProgram(AddressOf StartAndLoseThePeer))
     End Sub
 
 End Class

@@ -81,6 +81,17 @@ Public Class SimulationTests
             Assert.Contains("progress 100", seen)
             Assert.Equal(New Integer() {9, 0, 3}, keys.ToArray())
             Assert.Equal(New String() {"keys: 00000009", "keys: 00000000", "keys: 00000003"}, TraceSince(mark).Where(Function(l) l.StartsWith("keys")))
+
+            ' A run begun while a stopped one still waits between its keys sends all of its own keys,
+            ' and none of the stopped run's.
+            StartDisplayMode()
+            KeySim.Instance.SimulationBegin(New UInteger() {9, 0, 7, 0}, 300)
+            Assert.True(WaitFor(Function() keys.Count = 5))
+            KeySim.Instance.SimulationStop()
+            KeySim.Instance.SimulationBegin(New UInteger() {5, 0, 6}, 500)
+            Assert.True(WaitFor(Function() Not KeySim.Instance.IsSimulationRunning AndAlso keys.Count >= 8))
+            StopDisplayMode()
+            Assert.Equal(New Integer() {9, 0, 3, 9, 0, 5, 0, 6}, keys.ToArray())
         Finally
             RemoveHandler KeySim.SimulationIsBegin, onBegin
             RemoveHandler KeySim.Progress, onProgress
