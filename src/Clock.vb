@@ -5,7 +5,7 @@ Imports System.Threading
 
 Partial Public Class Clock
 	''' <summary>
-	''' func takes one of the EVENT_* codes declared below; CancelAlarm passes 3, EVENT_SET.
+	''' func takes one of the EVENT_* codes declared below; CancelAlarm passes EVENT_SET.
 	''' </summary>
 	Private Declare Function EventModify Lib "coredll" (ByVal hEvent As IntPtr, ByVal func As Integer) As Integer
 
@@ -68,7 +68,7 @@ Partial Public Class Clock
 		' False.
 		alr_th_running = False
 		' Skipped while no event handle has been stored.
-		If alrev.ToInt32 <> 0 Then EventModify(alrev, 3)
+		If alrev.ToInt32 <> 0 Then EventModify(alrev, EVENT_SET)
 		Threading.Thread.Sleep(100)
 	End Sub
 

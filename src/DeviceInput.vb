@@ -25,9 +25,9 @@ Friend Class DeviceInput
     Private Sub InputProc()
         Dim msg_flags As Integer
         While inp_th_running
-            ' Timeout -1 waits indefinitely; on a failed read it sleeps 10 ms so the loop does not
-            ' spin.
-            If NativeMethods.ReadMsgQueue(hmsq_queue_read, pto_event_ptr, 148, msg_flags, -1, 0) = True Then
+            ' INFINITE waits until a message arrives; on a failed read it sleeps 10 ms so the loop
+            ' does not spin.
+            If NativeMethods.ReadMsgQueue(hmsq_queue_read, pto_event_ptr, NativeConstants.EVENT_MESSAGE_SIZE, msg_flags, NativeConstants.INFINITE, 0) = True Then
                 Dim DevEvent As DeviceEvent = DeviceEvent.FromIntPtr(pto_event_ptr)
                 If DevEvent IsNot Nothing Then
                     RaiseEvent OnDeviceEvent(DevEvent)
@@ -40,14 +40,14 @@ Friend Class DeviceInput
     End Sub
 
     Public Sub New()
-        ' 148 must equal cbMaxMessage and the read size, since each message is copied into this
-        ' buffer.
-        pto_event_ptr = Marshal.AllocHGlobal(148)
+        ' EVENT_MESSAGE_SIZE is also cbMaxMessage and the read size, since each message is copied
+        ' into this buffer.
+        pto_event_ptr = Marshal.AllocHGlobal(NativeConstants.EVENT_MESSAGE_SIZE)
         Dim pjq As New MSGQUEUEOPTIONS()
         pjq.dwSize = Marshal.SizeOf(pjq)
         pjq.dwFlags = 0
         pjq.dwMaxMessages = 64
-        pjq.cbMaxMessage = 148
+        pjq.cbMaxMessage = NativeConstants.EVENT_MESSAGE_SIZE
         pjq.bReadAccess = True
         hmsq_queue_read = NativeMethods.CreateMsgQueue(Nothing, pjq)
         If hmsq_queue_read = IntPtr.Zero Then Throw New Exception("Could not create message queue")

@@ -47,11 +47,11 @@ Friend Class DeviceInputEx
                 Select Case evt
                     Case NativeConstants.DBT_DEVICEARRIVAL, NativeConstants.DBT_DEVICEREMOVECOMPLETE
                         Try
-                            ' Only device type 3, read at offset 4, is reported; its name is a
-                            ' UTF-16 string starting at byte 12.
+                            ' Only a port, the device type read at offset 4, is reported; its name
+                            ' is a UTF-16 string starting at byte 12.
                             Dim sval As Integer = System.Runtime.InteropServices.Marshal.ReadInt32(m.LParam, 4)
                             Select Case sval
-                                Case 3
+                                Case NativeConstants.DBT_DEVTYP_PORT
                                     Dim pDevName As New IntPtr(m.LParam.ToInt64 + 12)
                                     Dim DevName As String = Marshal.PtrToStringUni(pDevName)
                                     If evt = NativeConstants.DBT_DEVICEARRIVAL Then
@@ -70,15 +70,15 @@ Friend Class DeviceInputEx
 
             ' LParam here is a notification block that the Finally always releases, whether
             ' handling succeeds or throws.
-            Case 33025
+            Case NativeConstants.WM_FILECHANGEINFO
                 If m.LParam <> IntPtr.Zero Then
                     Try
                         Dim stickRegex As New System.Text.RegularExpressions.Regex("Stick[0-9]*")
                         Dim notify As NativeStructures.FILECHANGENOTIFY
                         notify = Marshal.PtrToStructure(m.LParam, GetType(NativeStructures.FILECHANGENOTIFY))
-                        ' Bit 8 is tested first, so a notification with both bits set is reported
-                        ' only as inserted.
-                        If (notify.fci.wEventId And 8) = 8 Then
+                        ' SHCNE_MKDIR is tested first, so a notification with both bits set is
+                        ' reported only as inserted.
+                        If (notify.fci.wEventId And NativeConstants.SHCNE_MKDIR) = NativeConstants.SHCNE_MKDIR Then
 
                             Dim pItem1 As New IntPtr(notify.fci.dwItem1)
                             Dim Item1 As String = Marshal.PtrToStringUni(pItem1)
@@ -88,7 +88,7 @@ Friend Class DeviceInputEx
                                 Dim Path As String = "\" & Item1
                                 RaiseEvent OnMediaChanged(Path, True)
                             End If
-                        ElseIf (notify.fci.wEventId And 4) = 4 Then
+                        ElseIf (notify.fci.wEventId And NativeConstants.SHCNE_DELETE) = NativeConstants.SHCNE_DELETE Then
 
                             Dim pItem1 As New IntPtr(notify.fci.dwItem1)
                             Dim Item2 As String = Marshal.PtrToStringUni(pItem1)
@@ -134,9 +134,9 @@ Friend Class DeviceInputEx
     Public Sub New()
         Dim scne As NativeStructures.SHCHANGENOTIFYENTRY
         scne = New NativeStructures.SHCHANGENOTIFYENTRY()
-        ' Matches the bits 8 and 4 tested in WndProc; not recursive, so only changes directly
-        ' under the root are reported.
-        scne.dwEventMask = 8 Or 4
+        ' Matches the bits tested in WndProc; not recursive, so only changes directly under the
+        ' root are reported.
+        scne.dwEventMask = NativeConstants.SHCNE_MKDIR Or NativeConstants.SHCNE_DELETE
         scne.fRecursive = 0
         scne.pszWatchDir = "\"
         Dim rval As Integer = NativeMethods.SHChangeNotifyRegister(Me.Hwnd, scne)

@@ -50,7 +50,7 @@ Public Class DriverAPI
             ' not the managed structure.
             Marshal.StructureToPtr(pStruct, pParamStructPtr, False)
             'Call device io control
-            success = DeviceIoControl(DriverAPI.drvHnd, 2, pParamStructPtr, _
+            success = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_REGISTER_IO, pParamStructPtr, _
                     StructSize, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
         Catch ex As Exception
 
@@ -68,7 +68,7 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Sub UnregisterIO()
         ' Unregistering sends no buffers in either direction.
-        DeviceIoControl(DriverAPI.drvHnd, 3, _
+        DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_UNREGISTER_IO, _
                  IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
 
     End Sub
@@ -79,14 +79,14 @@ Public Class DriverAPI
 
     '***********************************************************************
     '<summary>
-    'Department and device information
+    'Driver and device information
     '</summary>
     '***********************************************************************
     Friend Shared ReadOnly Property DeviceInfo() As DEVICE_INFO_PARAMS
         Get
             Dim DevInfo As DEVICE_INFO_PARAMS
-            ' Department and device data come back in one structure from ioctl 1.
-            DevInfo = GetStructVal(Of DEVICE_INFO_PARAMS)(1)
+            ' Driver and device data come back in one structure.
+            DevInfo = GetStructVal(Of DEVICE_INFO_PARAMS)(IOCTL_BPD_GET_DEVICE_INFO)
             Return DevInfo
         End Get
 
@@ -99,7 +99,7 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Property DeviceSerialNumber() As Byte()
         Get
-            Return GetStructVal(Of DEVICE_SERIAL_NUMBER)(789).Value
+            Return GetStructVal(Of DEVICE_SERIAL_NUMBER)(IOCTL_BPD_GET_DEVICE_SERIAL_NUMBER).Value
 
         End Get
         Set(ByVal value As Byte())
@@ -111,7 +111,7 @@ Public Class DriverAPI
             ' byte array.
             SerialNum.Size = Runtime.InteropServices.Marshal.SizeOf(SerialNum)
             Array.Copy(value, 0, SerialNum.Value, 0, SerialNum.Value.Length)
-            SetStructVal(790, SerialNum)
+            SetStructVal(IOCTL_BPD_SET_DEVICE_SERIAL_NUMBER, SerialNum)
         End Set
     End Property
 
@@ -122,7 +122,7 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Property PCBSerialNumber() As Byte()
         Get
-            Return GetStructVal(Of PCB_SERIAL_NUMBER)(791).Value
+            Return GetStructVal(Of PCB_SERIAL_NUMBER)(IOCTL_BPD_GET_PCB_SERIAL_NUMBER).Value
 
         End Get
         Set(ByVal value As Byte())
@@ -132,7 +132,7 @@ Public Class DriverAPI
             SerialNumPCB.Value = New Byte() {0, 0, 0, 0, 0, 0, 0, 0}
             SerialNumPCB.Size = Runtime.InteropServices.Marshal.SizeOf(SerialNumPCB)
             Array.Copy(value, 0, SerialNumPCB.Value, 0, SerialNumPCB.Value.Length)
-            SetStructVal(792, SerialNumPCB)
+            SetStructVal(IOCTL_BPD_SET_PCB_SERIAL_NUMBER, SerialNumPCB)
         End Set
     End Property
 
@@ -152,7 +152,7 @@ Public Class DriverAPI
             Dim StructSize, ioctl As Integer
             StructSize = Marshal.SizeOf(EEP)
             pStructPtr = Marshal.AllocHGlobal(StructSize)
-            ioctl = 799
+            ioctl = IOCTL_BPD_READ_EEPROM
             Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, ioctl, _
                     IntPtr.Zero, 0, pStructPtr, StructSize, IntPtr.Zero, IntPtr.Zero)
 
@@ -189,12 +189,12 @@ Public Class DriverAPI
         Get
             ' POWER_PARAMS is the same on/off structure used by the power signals and the
             ' battery discharge calls.
-            Return GetStructVal(Of POWER_PARAMS)(1790).Value
+            Return GetStructVal(Of POWER_PARAMS)(IOCTL_BPD_MOTOR_VIBRATE_GET_POWER).Value
         End Get
         Set(ByVal value As Boolean)
             Dim power As New POWER_PARAMS
             power.Value = value
-            SetStructVal(1791, power)
+            SetStructVal(IOCTL_BPD_MOTOR_VIBRATE_SET_POWER, power)
         End Set
     End Property
 
@@ -273,7 +273,7 @@ Public Class DriverAPI
 
         End Get
         Set(ByVal value As Boolean)
-            SetSignalLevel(1026, value)
+            SetSignalLevel(IOCTL_BPD_BRAILLE_SET_POWER, value)
         End Set
 
     End Property
@@ -284,7 +284,7 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared WriteOnly Property AudioMute() As Boolean
         Set(ByVal value As Boolean)
-            SetSignalLevel(1546, value)
+            SetSignalLevel(IOCTL_BPD_AUDIO_TOGGLE_MUTE, value)
 
         End Set
     End Property
@@ -296,11 +296,10 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Property USBHostPower() As Boolean
         Get
-            ' USB host power is read with 1548 and set with 1549.
-            Return GetSignalLevel(1548)
+            Return GetSignalLevel(IOCTL_BPD_USB_HOST_GET_POWER)
         End Get
         Set(ByVal value As Boolean)
-            SetSignalLevel(1549, value)
+            SetSignalLevel(IOCTL_BPD_USB_HOST_SET_POWER, value)
 
         End Set
     End Property
@@ -312,12 +311,11 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Property BluetoothPower() As Boolean
         Get
-            ' Bluetooth power is read with 4104 and set with 4105.
-            Return GetSignalLevel(4104)
+            Return GetSignalLevel(IOCTL_BPD_BLUETOOTH_GET_POWER)
 
         End Get
         Set(ByVal value As Boolean)
-            SetSignalLevel(4105, value)
+            SetSignalLevel(IOCTL_BPD_BLUETOOTH_SET_POWER, value)
 
         End Set
 
@@ -334,7 +332,7 @@ Public Class DriverAPI
     '</summary>
     '***********************************************************************
     Friend Shared Sub ShutDown()
-        Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, 4097, IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+        Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_SHUT_DOWN, IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
 
     End Sub
 
@@ -346,12 +344,11 @@ Public Class DriverAPI
     Friend Shared Sub Restart(ByVal Timeout As Integer, Optional ByVal RecoveryMode As Boolean = False)
         Dim success As Boolean
         If RecoveryMode Then
-            ' Recovery mode and a normal restart differ only in the ioctl code: 4099 against
-            ' 4098.
-            success = DeviceIoControl(DriverAPI.drvHnd, 4099, _
+            ' Recovery mode and a normal restart differ only in the ioctl code.
+            success = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_RESTART_IN_RECOVERY_MODE, _
                                       IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
         Else
-            success = DeviceIoControl(DriverAPI.drvHnd, 4098, _
+            success = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_RESTART, _
                                       IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
         End If
     End Sub
@@ -367,14 +364,14 @@ Public Class DriverAPI
 
         ' This goes through the operating system's power manager rather than the driver
         ' handle. No device name is passed.
-        SetSystemPowerState(0, PM_POWER_STATE.POWER_STATE_SUSPEND, 4096)
+        SetSystemPowerState(0, PM_POWER_STATE.POWER_STATE_SUSPEND, POWER_FORCE)
 
     End Sub
 
 
     '***********************************************************************
     '<summary>
-    'Inacctivity ON timeout
+    'Inactivity ON timeout
     '</summary>
     '***********************************************************************
     Friend Shared Property SystemPowerTimeout() As Integer
@@ -382,7 +379,7 @@ Public Class DriverAPI
             ' A failed read returns -1 instead of throwing, so callers must treat -1 as
             ' unknown rather than as a timeout.
             Try
-                Return GetStructVal(Of Integer)(4095)
+                Return GetStructVal(Of Integer)(IOCTL_BPD_GET_HALT_COUNTER)
             Catch ex As Exception
                 Return -1
 
@@ -391,7 +388,7 @@ Public Class DriverAPI
         Set(ByVal value As Integer)
             ' A failed write is dropped here, and the caller gets no exception.
             Try
-                SetStructVal(4096, value)
+                SetStructVal(IOCTL_BPD_SET_HALT_COUNTER, value)
             Catch ex As Exception
                
 
@@ -413,9 +410,8 @@ Public Class DriverAPI
     Friend Shared Property BrailleCalibrationData() As Braille.BrailleCalibrationInfo
         Get
             Dim result As Braille.BrailleCalibrationInfo
-            ' Reading uses ioctl 793 and writing uses 794. The driver structure is copied
-            ' field by field into the public calibration type.
-            Dim calData As BRAILLE_CALIBRATION_DATA = GetStructVal(Of BRAILLE_CALIBRATION_DATA)(793)
+            ' The driver structure is copied field by field into the public calibration type.
+            Dim calData As BRAILLE_CALIBRATION_DATA = GetStructVal(Of BRAILLE_CALIBRATION_DATA)(IOCTL_BPD_GET_BRAILLE_CALIBRATION_DATA)
             result.ValueFor160V = calData.Calibration_160V
             result.ValueFor200V = calData.Calibration_200V
             result.Pressure = calData.DotsPressure
@@ -434,7 +430,7 @@ Public Class DriverAPI
             calData.Calibration_200V = CByte(value.ValueFor200V)
             calData.DotsPressure = CByte(value.Pressure)
             calData.Calibrated = CByte(value.Calibrated)
-            SetStructVal(794, calData)
+            SetStructVal(IOCTL_BPD_SET_BRAILLE_CALIBRATION_DATA, calData)
 
         End Set
     End Property
@@ -446,14 +442,13 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Property BrailleDotPressure() As Integer
         Get
-            ' Reading uses 1034 and writing uses 1035, each with the value wrapped in
-            ' BRAILLE_DOT_STRENGTH.
-            Return GetStructVal(Of BRAILLE_DOT_STRENGTH)(1034).Value
+            ' Both directions wrap the value in BRAILLE_DOT_STRENGTH.
+            Return GetStructVal(Of BRAILLE_DOT_STRENGTH)(IOCTL_BPD_BRAILLE_GET_DOT_PRESSURE).Value
         End Get
         Set(ByVal value As Integer)
             Dim pressure As New BRAILLE_DOT_STRENGTH
             pressure.Value = value
-            SetStructVal(1035, pressure)
+            SetStructVal(IOCTL_BPD_BRAILLE_SET_DOT_PRESSURE, pressure)
         End Set
     End Property
 
@@ -479,10 +474,9 @@ Public Class DriverAPI
             Dim StructSize As Integer = System.Runtime.InteropServices.Marshal.SizeOf(brailleData)
             pParamStructPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(StructSize)
             System.Runtime.InteropServices.Marshal.StructureToPtr(brailleData, pParamStructPtr, True)
-            ' The two modes differ only in the ioctl code: 1056 when Async is True, 1040
-            ' otherwise.
+            ' The two modes differ only in the ioctl code.
             If Async Then
-                bResult = DeviceIoControl(DriverAPI.drvHnd, 1056, _
+                bResult = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_BRAILLE_OUTPUT_ASYNC, _
                     pParamStructPtr, _
                     StructSize, _
                     IntPtr.Zero, _
@@ -490,7 +484,7 @@ Public Class DriverAPI
                     IntPtr.Zero, _
                     IntPtr.Zero)
             Else
-                bResult = DeviceIoControl(DriverAPI.drvHnd, 1040, _
+                bResult = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_BRAILLE_OUTPUT, _
                     pParamStructPtr, _
                     StructSize, _
                     IntPtr.Zero, _
@@ -521,7 +515,7 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared ReadOnly Property ModeSwitchON() As Boolean
         Get
-            Dim result As Integer = GetStructVal(Of Integer)(2016)
+            Dim result As Integer = GetStructVal(Of Integer)(IOCTL_BPD_GET_MODE_SWITCH_KEY_STATUS)
             ' Any nonzero driver value counts as on. A failed read throws from GetStructVal
             ' instead of reporting off.
             If result <> 0 Then
@@ -536,12 +530,12 @@ Public Class DriverAPI
 
     '***********************************************************************
     '<summary>
-    'Lock swich is ON?
+    'Lock switch is ON?
     '</summary>
     '***********************************************************************
     Friend Shared ReadOnly Property LockSwitchOn() As Boolean
         Get
-            Dim result As Integer = GetStructVal(Of Integer)(2017)
+            Dim result As Integer = GetStructVal(Of Integer)(IOCTL_BPD_GET_LOCK_SWITCH_KEY_STATUS)
             ' Any nonzero driver value counts as on, the same as the mode switch.
             If result <> 0 Then
                 Return True
@@ -559,28 +553,28 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared ReadOnly Property Keys() As Byte()
         Get
-            ' The device key state is read through ioctl 8 and returned as raw bytes.
-            Return GetStructVal(Of DEV_KEYS)(8).Keys
+            ' The device key state is returned as raw bytes.
+            Return GetStructVal(Of DEV_KEYS)(IOCTL_BPD_GET_DEV_KEYS).Keys
 
         End Get
     End Property
 
     '***********************************************************************
     '<summary>
-    'Sets key ranslation for a category
+    'Sets key translation for a category
     '</summary>
     '***********************************************************************
     Friend Shared Sub SetKeyMap(ByVal cat As KeyMapping.KeyCategory, ByVal map As Integer())
         ' The driver always receives a 64-entry map. actualMapLength tells it how many entries
         ' are real.
         Dim keyMap As New KEY_MAP
-        keyMap.map = CType(Array.CreateInstance(GetType(Integer), 64), Integer())
-        Array.Copy(map, 0, keyMap.map, 0, Math.Min(map.Length, 64))
+        keyMap.map = New Integer(MAX_KEY_MAP_LENGTH - 1) {}
+        Array.Copy(map, 0, keyMap.map, 0, Math.Min(map.Length, MAX_KEY_MAP_LENGTH))
         keyMap.keyCat = cat
         ' For example, a 10-entry map is sent as entries 0 to 9, with 10 to 63 left zero and
         ' actualMapLength set to 10. Entries beyond 64 are dropped.
-        keyMap.actualMapLength = Math.Min(map.Length, 64)
-        SetStructVal(17, keyMap)
+        keyMap.actualMapLength = Math.Min(map.Length, MAX_KEY_MAP_LENGTH)
+        SetStructVal(IOCTL_BPD_SET_KEY_MAP, keyMap)
 
 
     End Sub
@@ -593,11 +587,11 @@ Public Class DriverAPI
     Friend Shared Function GetKeyMap(ByVal cat As KeyMapping.KeyCategory) As Integer()
         Dim keyMap As New KEY_MAP
         keyMap.keyCat = cat
-        keyMap.map = CType(Array.CreateInstance(GetType(Integer), 64), Integer())
+        keyMap.map = New Integer(MAX_KEY_MAP_LENGTH - 1) {}
         ' actualMapLength goes in as the buffer capacity, 64, and comes back as the real map
         ' length.
         keyMap.actualMapLength = keyMap.map.Length
-        GetStructVal(Of KEY_MAP)(16, keyMap)
+        GetStructVal(Of KEY_MAP)(IOCTL_BPD_GET_KEY_MAP, keyMap)
         ' The 64-slot array is cut down to the length the driver reports. For example, if the
         ' driver reports 12, the caller gets 12 entries.
         Array.Resize(keyMap.map, keyMap.actualMapLength)
@@ -613,15 +607,14 @@ Public Class DriverAPI
     Friend Shared Property ThumbKeyMapping() As KeyMapping.ThumbKeyMap
         Get
 
-            ' The thumb key map is wrapped in THUMB_KEY_MAP. Reading uses 18 and writing uses
-            ' 19.
-            Return GetStructVal(Of THUMB_KEY_MAP)(18).map
+            ' The thumb key map is wrapped in THUMB_KEY_MAP.
+            Return GetStructVal(Of THUMB_KEY_MAP)(IOCTL_BPD_GET_THUMB_KEY_MAP).map
 
         End Get
         Set(ByVal value As KeyMapping.ThumbKeyMap)
             Dim map As New THUMB_KEY_MAP
             map.map = value
-            SetStructVal(19, map)
+            SetStructVal(IOCTL_BPD_SET_THUMB_KEY_MAP, map)
         End Set
     End Property
 
@@ -632,12 +625,11 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Property KeysDebounceTime() As UInteger
         Get
-            ' The driver reads the debounce time as a raw UInteger through 4113 and writes it
-            ' through 4114.
-            Return GetStructVal(Of UInteger)(4113)
+            ' The driver reads and writes the debounce time as a raw UInteger.
+            Return GetStructVal(Of UInteger)(IOCTL_BPD_GET_CPLD_DEBOUNCE_TIME)
         End Get
         Set(ByVal value As UInteger)
-            SetStructVal(4114, value)
+            SetStructVal(IOCTL_BPD_SET_CPLD_DEBOUNCE_TIME, value)
         End Set
     End Property
     #End Region
@@ -651,8 +643,8 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared ReadOnly Property BatteryParameters() As BATTERY_PARAMS
         Get
-            ' Every battery field comes back from a single ioctl, 2049.
-            Dim batParams As BATTERY_PARAMS = GetStructVal(Of BATTERY_PARAMS)(2049)
+            ' Every battery field comes back from a single ioctl.
+            Dim batParams As BATTERY_PARAMS = GetStructVal(Of BATTERY_PARAMS)(IOCTL_BPD_GET_BATTERY_PARAMS)
             Return batParams
 
         End Get
@@ -665,11 +657,11 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Sub BatteryStartDischarge()
 
-        ' Start and stop share ioctl 1551 and differ only in Value: True starts the forced
+        ' Start and stop share one ioctl and differ only in Value: True starts the forced
         ' discharge.
         Dim val As New POWER_PARAMS
         val.Value = True
-        SetStructVal(1551, val)
+        SetStructVal(IOCTL_BPD_BATTERY_SET_DISCHARGE, val)
     End Sub
 
     '***********************************************************************
@@ -679,10 +671,10 @@ Public Class DriverAPI
     '***********************************************************************
 
     Friend Shared Sub BatteryStopDischarge()
-        ' False on the same ioctl 1551 ends the forced discharge.
+        ' False on the same ioctl ends the forced discharge.
         Dim val As New POWER_PARAMS
         val.Value = False
-        SetStructVal(1551, val)
+        SetStructVal(IOCTL_BPD_BATTERY_SET_DISCHARGE, val)
 
 
     End Sub
@@ -690,23 +682,23 @@ Public Class DriverAPI
 
     #Region "Braille display mode low level class"
     ''' <summary>
-    ''' This groups the braille display mode ioctls, 2305 to 2310, behind shared members.
+    ''' This groups the braille display mode ioctls behind shared members.
     ''' </summary>
     Friend Class BrailleDisplayModeLow
         Public Shared Sub Start(ByVal value As BRLDISP_MODE_SETUP)
             ' The setup structure is passed to the driver as given.
-            SetStructVal(2305, value)
+            SetStructVal(IOCTL_BPD_BRLDISP_MODE_START, value)
         End Sub
 
         Public Shared Sub [Stop]()
             ' Stopping needs no buffers in either direction.
-            DeviceIoControl(drvHnd, 2306, _
+            DeviceIoControl(drvHnd, IOCTL_BPD_BRLDISP_MODE_STOP, _
                             IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
         End Sub
 
         Public Shared ReadOnly Property Status() As BRLDISP_MODE_STATUS
             Get
-                Dim result As BRLDISP_MODE_STATUS = GetStructVal(Of BRLDISP_MODE_STATUS)(2307)
+                Dim result As BRLDISP_MODE_STATUS = GetStructVal(Of BRLDISP_MODE_STATUS)(IOCTL_BPD_BRLDISP_MODE_GET_STATUS)
                 Return result
             End Get
 
@@ -728,7 +720,7 @@ Public Class DriverAPI
                 ' This ioctl takes no input buffer. The channel written into the output buffer
                 ' just above is what the driver looks up, and it answers with the matching
                 ' Bluetooth address.
-                If Not DeviceIoControl(drvHnd, 2309, IntPtr.Zero, _
+                If Not DeviceIoControl(drvHnd, IOCTL_BPD_BRLDISP_MODE_GET_DEV_MAP, IntPtr.Zero, _
                              0, pParamStructPtr, StructSize, IntPtr.Zero, _
                              IntPtr.Zero) Then
                     Throw New Exception("Could not get device map")
@@ -759,7 +751,7 @@ Public Class DriverAPI
        
 
         ''' <summary>
-        ''' The same ioctl 2309 runs in the other direction here. The address is filled and the
+        ''' The same ioctl runs in the other direction here. The address is filled and the
         ''' channel is None, so the driver returns the channel mapped to that address.
         ''' </summary>
         Public Shared Function GetDeviceMap(ByVal address As Long) As BrailleDisplayMode.Channels
@@ -774,7 +766,7 @@ Public Class DriverAPI
 
                 Marshal.StructureToPtr(pStruct, pParamStructPtr, True)
 
-                If Not DeviceIoControl(drvHnd, 2309, IntPtr.Zero, _
+                If Not DeviceIoControl(drvHnd, IOCTL_BPD_BRLDISP_MODE_GET_DEV_MAP, IntPtr.Zero, _
                              0, pParamStructPtr, StructSize, IntPtr.Zero, _
                              IntPtr.Zero) Then
                     Throw New Exception("Could not get device map")
@@ -797,7 +789,7 @@ Public Class DriverAPI
         End Function
 
         ''' <summary>
-        ''' This stores a channel-to-address mapping, plus the swap flag, through ioctl 2310.
+        ''' This stores a channel-to-address mapping, plus the swap flag.
         ''' </summary>
         Public Shared Sub SetDeviceMap(ByVal chan As BrailleDisplayMode.Channels, ByVal address As Long, ByVal swapChannels As Boolean)
             Dim pParamStructPtr As IntPtr = IntPtr.Zero
@@ -816,7 +808,7 @@ Public Class DriverAPI
 
                 Marshal.StructureToPtr(pStruct, pParamStructPtr, True)
 
-                If Not DeviceIoControl(drvHnd, 2310, pParamStructPtr, _
+                If Not DeviceIoControl(drvHnd, IOCTL_BPD_BRLDISP_MODE_SET_DEV_MAP, pParamStructPtr, _
                              StructSize, IntPtr.Zero, 0, IntPtr.Zero, _
                              IntPtr.Zero) Then
                     Throw New Exception("Could not set device map")
@@ -844,15 +836,14 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Property DeviceEmulationMode() As BrailleDisplayMode.DeviceEmulationMode
         Get
-            ' The enum is marshalled as its underlying integer. Reading uses 4106 and writing
-            ' uses 4107.
-            Dim res As BrailleDisplayMode.DeviceEmulationMode = GetStructVal(Of BrailleDisplayMode.DeviceEmulationMode)(4106)
+            ' The enum is marshalled as its underlying integer.
+            Dim res As BrailleDisplayMode.DeviceEmulationMode = GetStructVal(Of BrailleDisplayMode.DeviceEmulationMode)(IOCTL_BPD_DEVICE_EMULATION_GET)
 
             Return res
 
         End Get
         Set(ByVal value As BrailleDisplayMode.DeviceEmulationMode)
-            SetStructVal(4107, value)
+            SetStructVal(IOCTL_BPD_DEVICE_EMULATION_SET, value)
 
         End Set
     End Property
@@ -868,15 +859,15 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared Property BTName() As String
         Get
-            ' The name travels inside BT_NAME. Reading uses 4102 and writing uses 4103.
-            Return GetStructVal(Of BT_NAME)(4102).Name
+            ' The name travels inside BT_NAME.
+            Return GetStructVal(Of BT_NAME)(IOCTL_BPD_BLUETOOTH_GET_NAME).Name
 
 
         End Get
         Set(ByVal value As String)
             Dim btNameData As New BT_NAME
             btNameData.Name = value
-            SetStructVal(4103, btNameData)
+            SetStructVal(IOCTL_BPD_BLUETOOTH_SET_NAME, btNameData)
 
         End Set
     End Property

@@ -132,7 +132,7 @@ Public Class HidSimulation
                 hidKey.keyData.report = key
                 Try
                     ' A driver error on one key is ignored and the loop goes on with the next key.
-                    DriverAPI.SetStructVal(2311, hidKey)
+                    DriverAPI.SetStructVal(NativeConstants.IOCTL_BPD_BT_HID_KEY_SIM, hidKey)
                 Catch ex
                 End Try
 
@@ -176,20 +176,20 @@ Public Class HidSimulation
     Private keysBuffer As List(Of Byte()) = Nothing
 
     ''' <summary>
-    ''' Same driver call as StopHidConnection; cmd_id 1 here, 0 there.
+    ''' Same driver call as StopHidConnection, with START_CONNECTION in place of STOP_CONNECTION.
     ''' </summary>
     Private Sub StartHidConnection()
-        hidCmd.cmd_id = 1
+        hidCmd.cmd_id = NativeStructures.HID_CMD_ID.START_CONNECTION
         Try
-            DriverAPI.SetStructVal(2313, hidCmd)
+            DriverAPI.SetStructVal(NativeConstants.IOCTL_BPD_BT_HID_SIM_COMMAND, hidCmd)
         Catch ex As Exception
         End Try
     End Sub
 
     Private Sub StopHidConnection()
-        hidCmd.cmd_id = 0
+        hidCmd.cmd_id = NativeStructures.HID_CMD_ID.STOP_CONNECTION
         Try
-            DriverAPI.SetStructVal(2313, hidCmd)
+            DriverAPI.SetStructVal(NativeConstants.IOCTL_BPD_BT_HID_SIM_COMMAND, hidCmd)
         Catch ex As Exception
         End Try
     End Sub

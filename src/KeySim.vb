@@ -104,7 +104,7 @@ Public Class KeySim
             Try
                 ' Driver errors are swallowed so one failed key does not end the run; progress
                 ' still advances for it.
-                DriverAPI.SetStructVal(4101, data)
+                DriverAPI.SetStructVal(NativeConstants.IOCTL_BPD_SIMULATE_EVENT, data)
             Catch ex As Exception
             End Try
             ' j counts from 1, so the last key gives 100. With 3 keys: 1/3*100 = 33.3, which

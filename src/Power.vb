@@ -39,13 +39,13 @@ Public Class Power
     Public Shared Property DevicePowerState(ByVal DeviceName As String) As NativeConstants.CEDEVICE_POWER_STATE
         Get
             ' d starts as UNSPECIFIED, and that is what is returned if the call does not set it;
-            ' ret is not checked.
+            ' the call's result is not checked.
             Dim d As NativeConstants.CEDEVICE_POWER_STATE = NativeConstants.CEDEVICE_POWER_STATE.UNSPECIFIED
-            Dim ret As Integer = NativeMethods.GetDevicePower(DeviceName, 4097, d)
+            NativeMethods.GetDevicePower(DeviceName, NativeConstants.POWER_NAME Or NativeConstants.POWER_FORCE, d)
             Return d
         End Get
         Set(ByVal value As NativeConstants.CEDEVICE_POWER_STATE)
-            NativeMethods.SetDevicePower(DeviceName, 4097, value)
+            NativeMethods.SetDevicePower(DeviceName, NativeConstants.POWER_NAME Or NativeConstants.POWER_FORCE, value)
         End Set
     End Property
 
@@ -53,7 +53,7 @@ Public Class Power
         Get
             ' The transfer is detected only by whether the named event exists; the handle is
             ' closed at once because only the open result matters.
-            Dim h As IntPtr = NativeMethods.OpenEvent(&H1F0003, False, "OngoingTransfer")
+            Dim h As IntPtr = NativeMethods.OpenEvent(NativeConstants.EVENT_ALL_ACCESS, False, "OngoingTransfer")
             If h <> IntPtr.Zero Then
                 NativeMethods.CloseHandle(h)
                 Return True
