@@ -168,7 +168,7 @@ Public Class Braille
     ''' nothing.
     ''' </summary>
     Public Sub New()
-        MyBase.new()
+        MyBase.New()
         brl_display_type = enBrailleDisplayType.None
         brl_comm_port = enDeviceCommChannel.None
         brl_calibration_info = DriverAPI.BrailleCalibrationData

@@ -60,9 +60,7 @@ Partial Public Class Clock
 	Public Shared Sub CancelAlarm()
 		' Tick 0 is 1 January 0001 00:00:00. Going through AlarmTime also starts the thread if
 		' it is not already running.
-		Dim newAlr As Date = New Date(0)
-
-		AlarmTime = newAlr
+		AlarmTime = New Date(0)
 
 		' The flag is cleared before the event is set, so a thread woken by the event sees
 		' False.
@@ -130,13 +128,11 @@ Partial Public Class Clock
 			Return curr_tzi
 		End Get
 		Set(ByVal Value As TimeZoneInformation)
-			Dim tzice() As Byte
-
 			Dim st As NativeStructures.SYSTIME = Nothing
 			NativeMethods.GetSystemTime(st)
 
 			curr_tzi = Value
-			tzice = curr_tzi.ToByteArray
+			Dim tzice() As Byte = curr_tzi.ToByteArray
 
 			SetTimeZoneInformation(tzice)
 
@@ -156,19 +152,15 @@ Partial Public Class Clock
 	End Property
 
 	Public Shared Function StringToDate(ByVal Culture As String, ByVal DateTimeString As String) As Date
-		Dim ci As System.Globalization.CultureInfo
-		ci = New System.Globalization.CultureInfo(Culture, True)
+		Dim ci As New System.Globalization.CultureInfo(Culture, True)
 
 		' parse the string using the given culture
-		Dim tm1 As Date = Date.Parse(DateTimeString, ci, _
+		Return Date.Parse(DateTimeString, ci, _
 																 System.Globalization.DateTimeStyles.NoCurrentDateDefault)
-
-		Return tm1
 	End Function
 
 	Public Shared Function DateToString(ByVal Culture As String, ByVal D As Date) As String
-		Dim ci As System.Globalization.CultureInfo
-		ci = New System.Globalization.CultureInfo(Culture, True)
+		Dim ci As New System.Globalization.CultureInfo(Culture, True)
 
 		Dim dfi As System.Globalization.DateTimeFormatInfo = ci.DateTimeFormat
 
@@ -195,8 +187,7 @@ Partial Public Class Clock
 		Dim st As NativeStructures.SYSTIME = Nothing
 		NativeMethods.GetSystemTime(st)
 
-		Dim tzice() As Byte
-		tzice = curr_tzi.ToByteArray
+		Dim tzice() As Byte = curr_tzi.ToByteArray
 
 		SetTimeZoneInformation(tzice)
 
@@ -224,10 +215,8 @@ Partial Public Class Clock
 			Dim msg As New Microsoft.WindowsCE.Forms.Message
 			msg.HWnd = Me.Hwnd
 			msg.Msg = WM_USER_KERNEL_ALARM
-			Dim i As New IntPtr(0)
-			msg.LParam = i
-			i = New IntPtr(0)
-			msg.WParam = i
+			msg.LParam = IntPtr.Zero
+			msg.WParam = IntPtr.Zero
 
 			MessageWindow.PostMessage(msg)
 		End Sub

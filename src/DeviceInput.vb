@@ -27,7 +27,7 @@ Friend Class DeviceInput
         While inp_th_running
             ' INFINITE waits until a message arrives; on a failed read it sleeps 10 ms so the loop
             ' does not spin.
-            If NativeMethods.ReadMsgQueue(hmsq_queue_read, pto_event_ptr, NativeConstants.EVENT_MESSAGE_SIZE, msg_flags, NativeConstants.INFINITE, 0) = True Then
+            If NativeMethods.ReadMsgQueue(hmsq_queue_read, pto_event_ptr, NativeConstants.EVENT_MESSAGE_SIZE, msg_flags, NativeConstants.INFINITE, 0) Then
                 Dim DevEvent As DeviceEvent = DeviceEvent.FromIntPtr(pto_event_ptr)
                 If DevEvent IsNot Nothing Then
                     RaiseEvent OnDeviceEvent(DevEvent)

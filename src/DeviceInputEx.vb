@@ -43,13 +43,12 @@ Friend Class DeviceInputEx
                 End If
             Case NativeConstants.WM_DEVICECHANGE
                 Dim evt As Integer = m.WParam.ToInt32
-                Dim p As Integer = m.LParam.ToInt32
                 Select Case evt
                     Case NativeConstants.DBT_DEVICEARRIVAL, NativeConstants.DBT_DEVICEREMOVECOMPLETE
                         Try
                             ' Only a port, the device type read at offset 4, is reported; its name
                             ' is a UTF-16 string starting at byte 12.
-                            Dim sval As Integer = System.Runtime.InteropServices.Marshal.ReadInt32(m.LParam, 4)
+                            Dim sval As Integer = Marshal.ReadInt32(m.LParam, 4)
                             Select Case sval
                                 Case NativeConstants.DBT_DEVTYP_PORT
                                     Dim pDevName As New IntPtr(m.LParam.ToInt64 + 12)
@@ -74,8 +73,7 @@ Friend Class DeviceInputEx
                 If m.LParam <> IntPtr.Zero Then
                     Try
                         Dim stickRegex As New System.Text.RegularExpressions.Regex("Stick[0-9]*")
-                        Dim notify As NativeStructures.FILECHANGENOTIFY
-                        notify = Marshal.PtrToStructure(m.LParam, GetType(NativeStructures.FILECHANGENOTIFY))
+                        Dim notify As NativeStructures.FILECHANGENOTIFY = Marshal.PtrToStructure(m.LParam, GetType(NativeStructures.FILECHANGENOTIFY))
                         ' SHCNE_MKDIR is tested first, so a notification with both bits set is
                         ' reported only as inserted.
                         If (notify.fci.wEventId And NativeConstants.SHCNE_MKDIR) = NativeConstants.SHCNE_MKDIR Then
@@ -92,8 +90,7 @@ Friend Class DeviceInputEx
 
                             Dim pItem1 As New IntPtr(notify.fci.dwItem1)
                             Dim Item2 As String = Marshal.PtrToStringUni(pItem1)
-                            Dim match As System.Text.RegularExpressions.Match = stickRegex.Match(Item2)
-                            If match.Success Then
+                            If stickRegex.Match(Item2).Success Then
                                 Dim Path As String = "\" & Item2
                                 RaiseEvent OnMediaChanged(Path, False)
                             End If
@@ -132,16 +129,13 @@ Friend Class DeviceInputEx
     End Sub
 
     Public Sub New()
-        Dim scne As NativeStructures.SHCHANGENOTIFYENTRY
-        scne = New NativeStructures.SHCHANGENOTIFYENTRY()
+        Dim scne As New NativeStructures.SHCHANGENOTIFYENTRY()
         ' Matches the bits tested in WndProc; not recursive, so only changes directly under the
         ' root are reported.
         scne.dwEventMask = NativeConstants.SHCNE_MKDIR Or NativeConstants.SHCNE_DELETE
         scne.fRecursive = 0
         scne.pszWatchDir = "\"
-        Dim rval As Integer = NativeMethods.SHChangeNotifyRegister(Me.Hwnd, scne)
-        If rval <> 1 Then
-        End If
+        NativeMethods.SHChangeNotifyRegister(Me.Hwnd, scne)
     End Sub
 
     Public Sub Dispose()

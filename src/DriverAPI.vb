@@ -44,13 +44,12 @@ Public Class DriverAPI
         Dim StructSize As Integer = Marshal.SizeOf(pStruct)
         ' The buffer is freed in Finally whether or not the call succeeds.
         pParamStructPtr = Marshal.AllocHGlobal(StructSize)
-        Dim success As Boolean
         Try
             ' The driver receives the queue handle and options through this unmanaged copy,
             ' not the managed structure.
             Marshal.StructureToPtr(pStruct, pParamStructPtr, False)
             'Call device io control
-            success = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_REGISTER_IO, pParamStructPtr, _
+            DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_REGISTER_IO, pParamStructPtr, _
                     StructSize, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
         Catch ex As Exception
 
@@ -84,10 +83,8 @@ Public Class DriverAPI
     '***********************************************************************
     Friend Shared ReadOnly Property DeviceInfo() As DEVICE_INFO_PARAMS
         Get
-            Dim DevInfo As DEVICE_INFO_PARAMS
             ' Driver and device data come back in one structure.
-            DevInfo = GetStructVal(Of DEVICE_INFO_PARAMS)(IOCTL_BPD_GET_DEVICE_INFO)
-            Return DevInfo
+            Return GetStructVal(Of DEVICE_INFO_PARAMS)(IOCTL_BPD_GET_DEVICE_INFO)
         End Get
 
     End Property
@@ -109,7 +106,7 @@ Public Class DriverAPI
             SerialNum.Value = New Byte() {0, 0, 0, 0, 0, 0, 0, 0}
             ' Size carries the marshalled size of the whole structure, not the length of the
             ' byte array.
-            SerialNum.Size = Runtime.InteropServices.Marshal.SizeOf(SerialNum)
+            SerialNum.Size = Marshal.SizeOf(SerialNum)
             Array.Copy(value, 0, SerialNum.Value, 0, SerialNum.Value.Length)
             SetStructVal(IOCTL_BPD_SET_DEVICE_SERIAL_NUMBER, SerialNum)
         End Set
@@ -130,7 +127,7 @@ Public Class DriverAPI
             ' This follows the same 8-byte rule as DeviceSerialNumber: extra bytes are
             ' dropped, and fewer than 8 throws from Array.Copy.
             SerialNumPCB.Value = New Byte() {0, 0, 0, 0, 0, 0, 0, 0}
-            SerialNumPCB.Size = Runtime.InteropServices.Marshal.SizeOf(SerialNumPCB)
+            SerialNumPCB.Size = Marshal.SizeOf(SerialNumPCB)
             Array.Copy(value, 0, SerialNumPCB.Value, 0, SerialNumPCB.Value.Length)
             SetStructVal(IOCTL_BPD_SET_PCB_SERIAL_NUMBER, SerialNumPCB)
         End Set
@@ -332,7 +329,7 @@ Public Class DriverAPI
     '</summary>
     '***********************************************************************
     Friend Shared Sub ShutDown()
-        Dim success As Boolean = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_SHUT_DOWN, IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
+        DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_SHUT_DOWN, IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
 
     End Sub
 
@@ -342,13 +339,12 @@ Public Class DriverAPI
     '</summary>
     '***********************************************************************
     Friend Shared Sub Restart(ByVal Timeout As Integer, Optional ByVal RecoveryMode As Boolean = False)
-        Dim success As Boolean
         If RecoveryMode Then
             ' Recovery mode and a normal restart differ only in the ioctl code.
-            success = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_RESTART_IN_RECOVERY_MODE, _
+            DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_RESTART_IN_RECOVERY_MODE, _
                                       IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
         Else
-            success = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_RESTART, _
+            DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_RESTART, _
                                       IntPtr.Zero, 0, IntPtr.Zero, 0, IntPtr.Zero, IntPtr.Zero)
         End If
     End Sub
@@ -469,14 +465,13 @@ Public Class DriverAPI
 
         'set / get our IOCTL codes and allocate some memory
         Dim pParamStructPtr As IntPtr = IntPtr.Zero
-        Dim bResult As Boolean
         Try
-            Dim StructSize As Integer = System.Runtime.InteropServices.Marshal.SizeOf(brailleData)
-            pParamStructPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(StructSize)
-            System.Runtime.InteropServices.Marshal.StructureToPtr(brailleData, pParamStructPtr, True)
+            Dim StructSize As Integer = Marshal.SizeOf(brailleData)
+            pParamStructPtr = Marshal.AllocHGlobal(StructSize)
+            Marshal.StructureToPtr(brailleData, pParamStructPtr, True)
             ' The two modes differ only in the ioctl code.
             If Async Then
-                bResult = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_BRAILLE_OUTPUT_ASYNC, _
+                DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_BRAILLE_OUTPUT_ASYNC, _
                     pParamStructPtr, _
                     StructSize, _
                     IntPtr.Zero, _
@@ -484,7 +479,7 @@ Public Class DriverAPI
                     IntPtr.Zero, _
                     IntPtr.Zero)
             Else
-                bResult = DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_BRAILLE_OUTPUT, _
+                DeviceIoControl(DriverAPI.drvHnd, IOCTL_BPD_BRAILLE_OUTPUT, _
                     pParamStructPtr, _
                     StructSize, _
                     IntPtr.Zero, _
@@ -644,8 +639,7 @@ Public Class DriverAPI
     Friend Shared ReadOnly Property BatteryParameters() As BATTERY_PARAMS
         Get
             ' Every battery field comes back from a single ioctl.
-            Dim batParams As BATTERY_PARAMS = GetStructVal(Of BATTERY_PARAMS)(IOCTL_BPD_GET_BATTERY_PARAMS)
-            Return batParams
+            Return GetStructVal(Of BATTERY_PARAMS)(IOCTL_BPD_GET_BATTERY_PARAMS)
 
         End Get
     End Property
@@ -698,8 +692,7 @@ Public Class DriverAPI
 
         Public Shared ReadOnly Property Status() As BRLDISP_MODE_STATUS
             Get
-                Dim result As BRLDISP_MODE_STATUS = GetStructVal(Of BRLDISP_MODE_STATUS)(IOCTL_BPD_BRLDISP_MODE_GET_STATUS)
-                Return result
+                Return GetStructVal(Of BRLDISP_MODE_STATUS)(IOCTL_BPD_BRLDISP_MODE_GET_STATUS)
             End Get
 
         End Property
@@ -837,9 +830,7 @@ Public Class DriverAPI
     Friend Shared Property DeviceEmulationMode() As BrailleDisplayMode.DeviceEmulationMode
         Get
             ' The enum is marshalled as its underlying integer.
-            Dim res As BrailleDisplayMode.DeviceEmulationMode = GetStructVal(Of BrailleDisplayMode.DeviceEmulationMode)(IOCTL_BPD_DEVICE_EMULATION_GET)
-
-            Return res
+            Return GetStructVal(Of BrailleDisplayMode.DeviceEmulationMode)(IOCTL_BPD_DEVICE_EMULATION_GET)
 
         End Get
         Set(ByVal value As BrailleDisplayMode.DeviceEmulationMode)

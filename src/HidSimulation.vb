@@ -124,7 +124,6 @@ Public Class HidSimulation
         If keys Is Nothing Then Return
 
         Dim key As Byte()
-        Dim ex As Exception
         Dim i As Integer = 1
 
         For Each key In keys
@@ -133,7 +132,7 @@ Public Class HidSimulation
                 Try
                     ' A driver error on one key is ignored and the loop goes on with the next key.
                     DriverAPI.SetStructVal(NativeConstants.IOCTL_BPD_BT_HID_KEY_SIM, hidKey)
-                Catch ex
+                Catch ex As Exception
                 End Try
 
                 ' Double result rounded into an Integer; with 3 keys the first gives 33.33, stored

@@ -26,7 +26,7 @@ Public Class KeyMapping
         Select Case keyCategory
             Case Is = KeyMapping.KeyCategory.Display
                 If map.Length < DISPLAY_KEY_MAP_LENGTH Then
-                    Throw New ArgumentOutOfRangeException(String.Format("Not enough bytes in map"))
+                    Throw New ArgumentOutOfRangeException("Not enough bytes in map")
                 End If
             Case Else
                 Throw New ArgumentOutOfRangeException("keyCategory unknown")

@@ -124,13 +124,13 @@ Public Class Mp3PlayerEx
         ' Polls up to 500 times at 10 ms, about 5 s after the first 100 ms, before giving up.
         For i As Integer = 1 To 500
             Me.pSrvHnd = Mp3PlayerEx.FindWindow("Dialog", srvCmdLine)
-            If (CInt(Me.pSrvHnd) <> 0) Then
+            If (Me.pSrvHnd <> IntPtr.Zero) Then
                 Exit For
             End If
             Thread.Sleep(10)
         Next i
 
-        If CInt(Me.pSrvHnd) = 0 Then
+        If Me.pSrvHnd = IntPtr.Zero Then
             ' A server that shows no window is not left running.
             If Not srv.HasExited Then srv.Kill()
             srv.Dispose()
@@ -151,7 +151,7 @@ Public Class Mp3PlayerEx
     ''' Also what IDisposable.Dispose, and so a Using block, calls.
     ''' </summary>
     Public Overloads Sub Dispose() Implements IDisposable.Dispose
-        If (CInt(Me.pSrvHnd) <> 0) Then
+        If (Me.pSrvHnd <> IntPtr.Zero) Then
             PostMsg(Me.pSrvHnd, WM_QUIT, 0, 0)
         End If
 
@@ -164,14 +164,14 @@ Public Class Mp3PlayerEx
     ''' quit, and leaves the window to the base class.
     ''' </summary>
     Protected Overrides Sub Finalize()
-        If (CInt(Me.pSrvHnd) <> 0) Then
+        If (Me.pSrvHnd <> IntPtr.Zero) Then
             PostMsg(Me.pSrvHnd, WM_QUIT, 0, 0)
         End If
         MyBase.Finalize()
     End Sub
 
     Public Sub Play(ByVal sFile As String)
-        If (CInt(Me.pSrvHnd) <> 0) Then
+        If (Me.pSrvHnd <> IntPtr.Zero) Then
             ' SendMessage waits until the server has handled the path; the string is marshalled as
             ' ANSI.
             SendMsg(pSrvHnd, WM_SETTEXT, 0, sFile)
@@ -179,25 +179,25 @@ Public Class Mp3PlayerEx
     End Sub
 
     Public Sub Pause()
-        If (CInt(Me.pSrvHnd) <> 0) Then
+        If (Me.pSrvHnd <> IntPtr.Zero) Then
             PostMsg(pSrvHnd, UM_PAUSE, 0, 0)
         End If
     End Sub
 
     Public Sub [Resume]()
-        If (CInt(Me.pSrvHnd) <> 0) Then
+        If (Me.pSrvHnd <> IntPtr.Zero) Then
             PostMsg(pSrvHnd, UM_RESUME, 0, 0)
         End If
     End Sub
 
     Public Sub [Stop]()
-        If (CInt(Me.pSrvHnd) <> 0) Then
+        If (Me.pSrvHnd <> IntPtr.Zero) Then
             PostMsg(pSrvHnd, UM_STOP, 0, 0)
         End If
     End Sub
 
     Public Sub SeekToTime(ByVal nSec As Integer)
-        If (CInt(Me.pSrvHnd) <> 0) Then
+        If (Me.pSrvHnd <> IntPtr.Zero) Then
             ' The seek position, in seconds, goes in wParam.
             PostMsg(pSrvHnd, UM_SEEK, nSec, 0)
         End If
@@ -214,7 +214,7 @@ Public Class Mp3PlayerEx
             If arSavedBands(i) <> arBands(i) Then
                 arSavedBands(i) = arBands(i)
 
-                If (CInt(Me.pSrvHnd) = 0) Then
+                If (Me.pSrvHnd = IntPtr.Zero) Then
                     Exit For
                 End If
                 ' Band index goes in wParam and its value in lParam.
@@ -245,7 +245,7 @@ Public Class Mp3PlayerEx
             ' OnVolumeChanged.
             Me.nVolume = Value
 
-            If (CInt(Me.pSrvHnd) <> 0) Then
+            If (Me.pSrvHnd <> IntPtr.Zero) Then
                 PostMsg(pSrvHnd, UM_SET_VOL, Value, 0)
             End If
         End Set
@@ -259,7 +259,7 @@ Public Class Mp3PlayerEx
         Set(ByVal Value As Integer)
             Me.nBalance = Value
 
-            If (CInt(Me.pSrvHnd) <> 0) Then
+            If (Me.pSrvHnd <> IntPtr.Zero) Then
                 PostMsg(pSrvHnd, UM_SET_BAL, Value, 0)
             End If
         End Set
@@ -279,7 +279,7 @@ Public Class Mp3PlayerEx
             Else
                 nVal = 0
             End If
-            If (CInt(Me.pSrvHnd) <> 0) Then
+            If (Me.pSrvHnd <> IntPtr.Zero) Then
                 PostMsg(pSrvHnd, UM_TOGG_EQ, nVal, 0)
             End If
         End Set
@@ -291,26 +291,25 @@ Public Class Mp3PlayerEx
         End Get
         Set(ByVal Value As Integer)
             PostMsg(Me.pSrvHnd, UM_SET_RATE, Value, 0)
-            Return
         End Set
     End Property
     Protected Overrides Sub WndProc(ByRef m As Microsoft.WindowsCE.Forms.Message)
         Select Case m.Msg
             Case XAMsg.Error
                 ' The wParam code is cast to the enum without checking its range.
-                RaiseEvent OnPlayerError(CType(CType(m.WParam, IntPtr).ToInt32(), PlayerError))
+                RaiseEvent OnPlayerError(CType(m.WParam.ToInt32(), PlayerError))
 
             Case XAMsg.StateChanged
-                RaiseEvent OnStateChanged(CType(CType(m.WParam, IntPtr).ToInt32(), PlayerState))
+                RaiseEvent OnStateChanged(CType(m.WParam.ToInt32(), PlayerState))
 
             Case XAMsg.TimeCode
-                RaiseEvent OnTimeCode(CType(m.WParam, IntPtr).ToInt32(), CType(m.LParam, IntPtr).ToInt32())
+                RaiseEvent OnTimeCode(m.WParam.ToInt32(), m.LParam.ToInt32())
 
             Case XAMsg.Volume
-                RaiseEvent OnVolumeChanged(CType(m.WParam, IntPtr).ToInt32())
+                RaiseEvent OnVolumeChanged(m.WParam.ToInt32())
 
             Case XAMsg.Balance
-                RaiseEvent OnBalanceChanged(CType(m.WParam, IntPtr).ToInt32())
+                RaiseEvent OnBalanceChanged(m.WParam.ToInt32())
 
             Case WM_COPYDATA
                 Dim oData As New COPYDATASTRUCT()

@@ -538,8 +538,7 @@ Public Class Remoting
             Case "Motor.set_Power"
                 Dim val As Boolean = Convert.ToBoolean(recCmd.paramList(0))
                 Dim objs As Object() = {val}
-                Dim ret As Object = mi.Invoke(Nothing, objs)
-                Return ret
+                Return mi.Invoke(Nothing, objs)
 
             Case "Motor.Vibrate"
                 If recCmd.paramList Is Nothing Then
@@ -603,8 +602,6 @@ Public Class Remoting
                     Return Nothing
                 End If
 
-                Dim tmpBuff() As Byte = Nothing
-
                 Try
                     m = mi.Invoke(Nothing, Nothing)
                     Return m
@@ -617,7 +614,6 @@ Public Class Remoting
                     Return Nothing
                 End If
 
-                Dim tmpBuff() As Byte = Nothing
                 Try
                     m = mi.Invoke(Nothing, Nothing)
                     Return m
@@ -647,10 +643,10 @@ Public Class Remoting
                 Exit Select
             Case "Bluetooth.get_Devices"
                 Dim ht As New Hashtable
-                Dim ilist2 = TryCast(retObj, IDictionary(Of Long, Bluetooth.BluetoothDevice))
-                If ilist2 IsNot Nothing Then
+                Dim devices = TryCast(retObj, IDictionary(Of Long, Bluetooth.BluetoothDevice))
+                If devices IsNot Nothing Then
                     Dim i As Integer = 0
-                    For Each item As Object In ilist2
+                    For Each item As Object In devices
                         i += 1
                         ht.Add("ITEM" & i, item.ToString())
                     Next
@@ -880,8 +876,7 @@ Public Class Remoting
         End If
         Dim cmd As RemotingCommand = Nothing
         Try
-            Dim hash As New Hashtable()
-            hash = CType(JSON.JsonDecode(jsonSer), Hashtable)
+            Dim hash As Hashtable = CType(JSON.JsonDecode(jsonSer), Hashtable)
             If hash Is Nothing Then
                 Return Nothing
             End If
