@@ -20,13 +20,13 @@ Public MustInherit Class BrailleDisplayBase
     ''' and 20 dots, it copies 10. An out-of-range start copies nothing and returns 0.
     ''' </summary>
     Public Function SetDots(ByRef Dots() As Byte, Optional ByVal StartPosition As Integer = 0, Optional ByVal SetNow As Boolean = True, Optional ByVal Async As Boolean = False, Optional ByVal text As String = "") As Integer
-		Dim length1 As Integer = 0
+		Dim count As Integer = 0
 		If (StartPosition >= 0) AndAlso (StartPosition < brl_cells.Length) Then
-			length1 = (brl_cells.Length - StartPosition)
-			If (length1 > Dots.Length) Then
-				length1 = Dots.Length
+			count = (brl_cells.Length - StartPosition)
+			If (count > Dots.Length) Then
+				count = Dots.Length
 			End If
-			Array.Copy(Dots, 0, brl_cells, StartPosition, length1)
+			Array.Copy(Dots, 0, brl_cells, StartPosition, count)
 		End If
 
 		' The text is replaced on every call, so leaving it out clears the earlier text.
@@ -38,7 +38,7 @@ Public MustInherit Class BrailleDisplayBase
         If SetNow Then
             UpdateDots(Async)
         End If
-        Return length1
+        Return count
 	End Function
 	Public Sub ClearDots(Optional ByVal SetNow As Boolean = True)
 		Array.Clear(brl_cells, 0, brl_cells.Length)

@@ -18,7 +18,7 @@ Partial Public Class Clock
 	''' Holds the last alarm time that was set; the AlarmTime getter rebuilds its result from
 	''' these fields.
 	''' </summary>
-	Private Shared at As NativeStructures.SYSTIME
+	Private Shared alr_time As NativeStructures.SYSTIME
 	Private Shared alr_th As Thread
 	Private Shared alr_th_running As Boolean
 
@@ -36,16 +36,16 @@ Partial Public Class Clock
 
 	Public Shared Property AlarmTime() As DateTime
 		Get
-			Return New DateTime(at.wYear, at.wMonth, at.wDay, at.wHour, at.wMinute, _
-												at.wSecond, at.wMilliseconds)
+			Return New DateTime(alr_time.wYear, alr_time.wMonth, alr_time.wDay, alr_time.wHour, alr_time.wMinute, _
+												alr_time.wSecond, alr_time.wMilliseconds)
 		End Get
 		Set(ByVal Value As Date)
-			DateToSYSTIME(Value, at)
+			DateToSYSTIME(Value, alr_time)
 
 			' The alarm is registered against this named event path, so anything waiting on
 			' the alarm must use the same name.
 			Dim appName As String = "\\.\Notifications\NamedEvents\ProntoAlarm"
-			NativeMethods.CeRunAppAtTime(appName, at)
+			NativeMethods.CeRunAppAtTime(appName, alr_time)
 
 			' Only one alarm thread is started; later sets just reschedule the time.
 			If Not alr_th_running Then
@@ -171,16 +171,16 @@ Partial Public Class Clock
 
 	Public Shared Sub RestoreTimeZone()
 		'get timezone information
-		Dim tmn() As Byte = New Byte(171) {}
+		Dim tzi() As Byte = New Byte(171) {}
 		If File.Exists(Utilities.UserDirectory & "\TimeZone.bin") Then
 			Dim fs As FileStream = New FileStream(Utilities.UserDirectory & "\TimeZone.bin", FileMode.Open)
-			fs.Read(tmn, 0, 172)
+			fs.Read(tzi, 0, 172)
 			fs.Close()
 		Else
-			NativeMethods.GetTimeZoneInformation(tmn)
+			NativeMethods.GetTimeZoneInformation(tzi)
 		End If
 
-		curr_tzi = New TimeZoneInformation(tmn)
+		curr_tzi = New TimeZoneInformation(tzi)
 
 		' The UTC time is taken before the zone is applied and written back after it, as in
 		' the TimeZone setter.

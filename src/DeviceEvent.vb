@@ -35,43 +35,43 @@ Friend Class DeviceEvent
 		Try
 			ev.hdr = Marshal.PtrToStructure(evPtr, GetType(NativeStructures.EVENT_HEADER))
 			' The payload starts right after the header.
-			Dim t As New IntPtr(evPtr.ToInt64 + Marshal.SizeOf(GetType(NativeStructures.EVENT_HEADER)))
+			Dim payload As New IntPtr(evPtr.ToInt64 + Marshal.SizeOf(GetType(NativeStructures.EVENT_HEADER)))
 
 			' For an id not listed here, Data stays Nothing while Id and TimeStamp are still
 			' filled.
 			Select Case ev.hdr.id
 				Case NativeConstants.DRV_EVENT_ID.EVID_ERROR
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.ERROR_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.ERROR_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_KEYBOARD
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.KEYBOARD_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.KEYBOARD_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_BRAILLE_KEYS
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.BRAILLE_KEYS_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.BRAILLE_KEYS_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_SYSTEM_KEYS
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.SYSTEM_KEYS_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.SYSTEM_KEYS_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_JOYSTICK
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.JOYSTICK_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.JOYSTICK_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_AUDIO
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.AUDIO_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.AUDIO_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_POWER
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.POWER_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.POWER_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_SYSTEM_NOTIFICATION
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.SYS_NOTIF_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.SYS_NOTIF_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_BT
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.BT_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.BT_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_BRL_EMU
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.BRLDISP_MODE_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.BRLDISP_MODE_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_MODE_SWITCH_KEY
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.MODE_SWITCH_KEY_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.MODE_SWITCH_KEY_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_LOCK_SWITCH_KEY
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.LOCK_SWITCH_KEY_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.LOCK_SWITCH_KEY_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_POWER_KEY
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.POWER_KEY_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.POWER_KEY_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_DEV_EMU
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.DEVICE_EMULATION_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.DEVICE_EMULATION_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_INPUT_CHANGED
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.INPUT_CHANGED_EV_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.INPUT_CHANGED_EV_DATA))
 				Case NativeConstants.DRV_EVENT_ID.EVID_BT_HID_SIM_MSG
-					ev.evData = Marshal.PtrToStructure(t, GetType(NativeStructures.HID_MSG_DATA))
+					ev.evData = Marshal.PtrToStructure(payload, GetType(NativeStructures.HID_MSG_DATA))
 			End Select
 		Catch ex As Exception
 			Return Nothing

@@ -244,7 +244,7 @@ Public Class DeviceInfo
 	End Property
 
 	Friend Shared Function ReadEEPROM() As Byte()
-		Return DriverAPI.ReadEERPOM()
+		Return DriverAPI.ReadEEPROM()
 	End Function
 
 End Class

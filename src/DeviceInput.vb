@@ -43,13 +43,13 @@ Friend Class DeviceInput
         ' EVENT_MESSAGE_SIZE is also cbMaxMessage and the read size, since each message is copied
         ' into this buffer.
         pto_event_ptr = Marshal.AllocHGlobal(NativeConstants.EVENT_MESSAGE_SIZE)
-        Dim pjq As New MSGQUEUEOPTIONS()
-        pjq.dwSize = Marshal.SizeOf(pjq)
-        pjq.dwFlags = 0
-        pjq.dwMaxMessages = 64
-        pjq.cbMaxMessage = NativeConstants.EVENT_MESSAGE_SIZE
-        pjq.bReadAccess = True
-        hmsq_queue_read = NativeMethods.CreateMsgQueue(Nothing, pjq)
+        Dim options As New MSGQUEUEOPTIONS()
+        options.dwSize = Marshal.SizeOf(options)
+        options.dwFlags = 0
+        options.dwMaxMessages = 64
+        options.cbMaxMessage = NativeConstants.EVENT_MESSAGE_SIZE
+        options.bReadAccess = True
+        hmsq_queue_read = NativeMethods.CreateMsgQueue(Nothing, options)
         If hmsq_queue_read = IntPtr.Zero Then Throw New Exception("Could not create message queue")
         ' Hands the queue to the driver, which writes its events into it.
         DriverAPI.RegisterIO(hmsq_queue_read, 0)

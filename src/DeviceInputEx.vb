@@ -48,8 +48,8 @@ Friend Class DeviceInputEx
                         Try
                             ' Only a port, the device type read at offset 4, is reported; its name
                             ' is a UTF-16 string starting at byte 12.
-                            Dim sval As Integer = Marshal.ReadInt32(m.LParam, 4)
-                            Select Case sval
+                            Dim deviceType As Integer = Marshal.ReadInt32(m.LParam, 4)
+                            Select Case deviceType
                                 Case NativeConstants.DBT_DEVTYP_PORT
                                     Dim pDevName As New IntPtr(m.LParam.ToInt64 + 12)
                                     Dim DevName As String = Marshal.PtrToStringUni(pDevName)
@@ -89,9 +89,9 @@ Friend Class DeviceInputEx
                         ElseIf (notify.fci.wEventId And NativeConstants.SHCNE_DELETE) = NativeConstants.SHCNE_DELETE Then
 
                             Dim pItem1 As New IntPtr(notify.fci.dwItem1)
-                            Dim Item2 As String = Marshal.PtrToStringUni(pItem1)
-                            If stickRegex.Match(Item2).Success Then
-                                Dim Path As String = "\" & Item2
+                            Dim Item1 As String = Marshal.PtrToStringUni(pItem1)
+                            If stickRegex.Match(Item1).Success Then
+                                Dim Path As String = "\" & Item1
                                 RaiseEvent OnMediaChanged(Path, False)
                             End If
                         End If

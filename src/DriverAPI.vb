@@ -138,7 +138,7 @@ Public Class DriverAPI
     'Read EEPROM
     '</summary>
     '***********************************************************************
-    Friend Shared Function ReadEERPOM() As Byte()
+    Friend Shared Function ReadEEPROM() As Byte()
         
         Dim EEP As New EEPROM_DATA
         ' The EEPROM image is read into a 1024-byte array.

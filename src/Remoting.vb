@@ -519,16 +519,16 @@ Public Class Remoting
 
     Private Shared Function InvokeWithParameters(ByVal recCmd As RemotingCommand, ByVal mi As System.Reflection.MethodInfo) As Object
         Dim m As Object = Nothing
-        Dim tmp As Long = 0
+        Dim tmpAddress As Long = 0
         Select Case recCmd.commandString
             Case "Bluetooth.PairDevice" 'long value and string
-                Dim tmpDevice As String = String.Empty
+                Dim tmpPin As String = String.Empty
                 Dim objs() As Object
                 Try
-                    tmp = CType(recCmd.paramList(0), Long)
-                    tmpDevice = CType(recCmd.paramList(1), String)
-                    Dim dev As New Bluetooth.BluetoothDevice(tmp)
-                    objs = New Object() {dev, tmpDevice}
+                    tmpAddress = CType(recCmd.paramList(0), Long)
+                    tmpPin = CType(recCmd.paramList(1), String)
+                    Dim dev As New Bluetooth.BluetoothDevice(tmpAddress)
+                    objs = New Object() {dev, tmpPin}
                 Catch ex As Exception
                     SendError(ErrorType.ERROR_NO_VALUES, recCmd)
                     Return Nothing
