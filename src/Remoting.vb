@@ -640,7 +640,6 @@ Public Class Remoting
                 paramList.Add("State", state)
                 Dim cmdResp As New RemotingCommandResponse(id, paramList)
                 SendResponse(cmdResp)
-                Exit Select
             Case "Bluetooth.get_Devices"
                 Dim ht As New Hashtable
                 Dim devices = TryCast(retObj, IDictionary(Of Long, Bluetooth.BluetoothDevice))
@@ -657,7 +656,6 @@ Public Class Remoting
 
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
 
             Case "Battery.get_CurrentState"
                 Dim ht As New Hashtable
@@ -687,13 +685,11 @@ Public Class Remoting
 
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_DeviceType"
                 Dim ht As New Hashtable
                 ht.Add("DeviceType", retObj)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_BTMac"
                 Dim ht As New Hashtable
                 Dim cnt As Int32 = 0
@@ -703,13 +699,11 @@ Public Class Remoting
                 Next
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_FirmwareVersion"
                 Dim ht As New Hashtable
                 ht.Add("FWVersion", retObj)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_HardwareRevisionModule"
                 Dim tmpStr As String = [String].Empty
                 If retObj IsNot Nothing Then
@@ -723,7 +717,6 @@ Public Class Remoting
                 ht.Add("HwRevisionModule", tmpStr)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_HardwareRevisionMainboard"
                 Dim tmpStr As String = [String].Empty
                 If retObj IsNot Nothing Then
@@ -737,7 +730,6 @@ Public Class Remoting
                 ht.Add("HwRevisionMainboard", tmpStr)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_BootloaderVersion"
                 Dim tmpStr As String = [String].Empty
                 If retObj IsNot Nothing Then
@@ -751,13 +743,11 @@ Public Class Remoting
                 ht.Add("BootloaderVersion", tmpStr)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "Audio.get_MasterVolume"
                 Dim ht As New Hashtable
                 ht.Add("Volume", retObj)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
 
             Case "DeviceInfo.get_PCBSerialNumber"
                 Dim sb As New StringBuilder
@@ -777,7 +767,6 @@ Public Class Remoting
                 ht.Add("SN", tmpStr)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_DeviceSerialNumber"
                 'returns only ASCII part of serial number
                 Dim sb As New StringBuilder()
@@ -797,13 +786,11 @@ Public Class Remoting
                 ht.Add("SN", tmpStr)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_OSVersion"
                 Dim ht As New Hashtable
                 ht.Add("OSVersion", retObj)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_CpuId"
                 Dim sb As New StringBuilder()
                 Dim tmpStr As String = [String].Empty
@@ -824,7 +811,6 @@ Public Class Remoting
                 ht.Add("CPUID", tmpStr)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
             Case "DeviceInfo.get_BootSDCId"
                 Dim sb As New StringBuilder()
                 Dim tmpStr As String = [String].Empty
@@ -845,9 +831,6 @@ Public Class Remoting
                 ht.Add("SDCard", tmpStr)
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
-                Exit Select
-            Case Else
-
         End Select
     End Sub
 
