@@ -479,7 +479,7 @@ Public Class Remoting
     'This will be the parser for the incoming commands
 
     Private Shared Sub ParseCommand(ByVal cmdString As String)
-        If [String].Compare(cmdString, EXIT_CMD, True) = 0 Then
+        If String.Compare(cmdString, EXIT_CMD, True) = 0 Then
             SendExitCommand()
             Return
         End If
@@ -575,7 +575,7 @@ Public Class Remoting
                 Dim tmpInt As Integer = 0
 
                 Try
-                    tmpInt = [Int32].Parse(recCmd.paramList(0))
+                    tmpInt = Int32.Parse(recCmd.paramList(0))
                     m = mi.Invoke(Nothing, New Object() {tmpInt})
                     Return m
                 Catch ex As Exception
@@ -588,7 +588,7 @@ Public Class Remoting
                 End If
                 Dim tmpBool As Boolean = False
                 Try
-                    tmpBool = [Boolean].Parse(recCmd.paramList(0))
+                    tmpBool = Boolean.Parse(recCmd.paramList(0))
                     m = mi.Invoke(Nothing, New Object() {tmpBool})
                     Return m
                 Catch ex As Exception
@@ -705,12 +705,12 @@ Public Class Remoting
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
             Case "DeviceInfo.get_HardwareRevisionModule"
-                Dim tmpStr As String = [String].Empty
+                Dim tmpStr As String = String.Empty
                 If retObj IsNot Nothing Then
                     Try
                         tmpStr = retObj.ToString()
                     Catch ex As Exception
-                        tmpStr = [String].Empty
+                        tmpStr = String.Empty
                     End Try
                 End If
                 Dim ht As New Hashtable
@@ -718,12 +718,12 @@ Public Class Remoting
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
             Case "DeviceInfo.get_HardwareRevisionMainboard"
-                Dim tmpStr As String = [String].Empty
+                Dim tmpStr As String = String.Empty
                 If retObj IsNot Nothing Then
                     Try
                         tmpStr = retObj.ToString()
                     Catch ex As Exception
-                        tmpStr = [String].Empty
+                        tmpStr = String.Empty
                     End Try
                 End If
                 Dim ht As New Hashtable
@@ -731,12 +731,12 @@ Public Class Remoting
                 Dim cmdResp As New RemotingCommandResponse(id, ht)
                 SendResponse(cmdResp)
             Case "DeviceInfo.get_BootloaderVersion"
-                Dim tmpStr As String = [String].Empty
+                Dim tmpStr As String = String.Empty
                 If retObj IsNot Nothing Then
                     Try
                         tmpStr = retObj.ToString()
                     Catch ex As Exception
-                        tmpStr = [String].Empty
+                        tmpStr = String.Empty
                     End Try
                 End If
                 Dim ht As New Hashtable
@@ -751,7 +751,7 @@ Public Class Remoting
 
             Case "DeviceInfo.get_PCBSerialNumber"
                 Dim sb As New StringBuilder
-                Dim tmpStr As String = [String].Empty
+                Dim tmpStr As String = String.Empty
                 If retObj IsNot Nothing Then
                     Try
                         Dim arr() As Byte = TryCast(retObj, Byte())
@@ -759,7 +759,7 @@ Public Class Remoting
                         tmpStr = sb.ToString()
                     Catch ex As Exception
                         sb.Capacity = 0
-                        tmpStr = [String].Empty
+                        tmpStr = String.Empty
                     End Try
                 End If
 
@@ -770,7 +770,7 @@ Public Class Remoting
             Case "DeviceInfo.get_DeviceSerialNumber"
                 'returns only ASCII part of serial number
                 Dim sb As New StringBuilder()
-                Dim tmpStr As String = [String].Empty
+                Dim tmpStr As String = String.Empty
                 If retObj IsNot Nothing Then
                     Try
                         Dim arr() As Byte = TryCast(retObj, Byte())
@@ -778,7 +778,7 @@ Public Class Remoting
                         tmpStr = sb.ToString()
                     Catch ex As Exception
                         sb.Capacity = 0
-                        tmpStr = [String].Empty
+                        tmpStr = String.Empty
                     End Try
                 End If
 
@@ -793,7 +793,7 @@ Public Class Remoting
                 SendResponse(cmdResp)
             Case "DeviceInfo.get_CpuId"
                 Dim sb As New StringBuilder()
-                Dim tmpStr As String = [String].Empty
+                Dim tmpStr As String = String.Empty
                 If retObj IsNot Nothing Then
                     Try
                         Dim arr() As Byte = TryCast(retObj, Byte())
@@ -803,7 +803,7 @@ Public Class Remoting
                         tmpStr = sb.ToString()
                     Catch ex As Exception
                         sb.Capacity = 0
-                        tmpStr = [String].Empty
+                        tmpStr = String.Empty
                     End Try
                 End If
 
@@ -813,7 +813,7 @@ Public Class Remoting
                 SendResponse(cmdResp)
             Case "DeviceInfo.get_BootSDCId"
                 Dim sb As New StringBuilder()
-                Dim tmpStr As String = [String].Empty
+                Dim tmpStr As String = String.Empty
                 If retObj IsNot Nothing Then
                     Try
                         Dim arr() As Byte = TryCast(retObj, Byte())
@@ -823,7 +823,7 @@ Public Class Remoting
                         tmpStr = sb.ToString()
                     Catch ex As Exception
                         sb.Capacity = 0
-                        tmpStr = [String].Empty
+                        tmpStr = String.Empty
                     End Try
                 End If
 
@@ -864,7 +864,7 @@ Public Class Remoting
                 Return Nothing
             End If
 
-            cmd = New RemotingCommand(Boolean.Parse(CType(hash("IsPersistent"), String)), TryCast(hash("CommandString"), [String]), Nothing, TryCast(hash(PARAM_LIST), ArrayList))
+            cmd = New RemotingCommand(Boolean.Parse(CType(hash("IsPersistent"), String)), TryCast(hash("CommandString"), String), Nothing, TryCast(hash(PARAM_LIST), ArrayList))
         Catch e As Exception
         End Try
         Return cmd
@@ -888,7 +888,7 @@ Public Class Remoting
             Return
         End If
         Dim hash As New Hashtable()
-        Dim jsonSer As [String] = [String].Empty
+        Dim jsonSer As String = String.Empty
         hash.Add(ID, cmdResp.CommandID)
         hash.Add(PARAM_LIST, cmdResp.Response)
         Try
@@ -896,7 +896,7 @@ Public Class Remoting
         Catch e As Exception
             RaiseEvent OnError("JSON ENCODING FAILED")
         End Try
-        If [String].IsNullOrEmpty(jsonSer) Then
+        If String.IsNullOrEmpty(jsonSer) Then
             RaiseEvent OnError("JSON ENCODING FAILED - IS NULL OR EMPTY")
             Return
         End If
@@ -905,7 +905,7 @@ Public Class Remoting
 
     Private Shared Sub SendData(ByVal message As String)
         ' Events that come before the connection have no stream to go to.
-        If [String].IsNullOrEmpty(message) OrElse netStr Is Nothing Then
+        If String.IsNullOrEmpty(message) OrElse netStr Is Nothing Then
             Return
         End If
         Try
