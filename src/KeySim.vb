@@ -28,7 +28,7 @@ Public Class KeySim
         End Get
     End Property
 #End Region
-    ' begining of the simulation
+    ' beginning of the simulation
     Public Shared Event SimulationIsBegin()
     ' end of the simulation
     Public Shared Event SimulationIsDone()

@@ -284,7 +284,7 @@ Public Class Mp3PlayerEx
             End If
         End Set
     End Property
-    ''' <summary>In-development property. Vario didn't supports syncheonized playback 
+    ''' <summary>In-development property. Vario doesn't support synchronized playback 
     ''' with original sound speed.</summary>
     Public Property Rate() As Integer
         Get

@@ -837,7 +837,7 @@ Public Class Remoting
     'I will be using a hashtable to keep all this stuff in order, else the O(n) lookups will cost a bit
     'and this could brick some slower devices in sync (VarioMini f.e)
     Private Shared Function RetrieveMethodInfoFromHashtable(ByVal cmd As RemotingCommand) As System.Reflection.MethodInfo
-        'Save some checks futher down the line
+        'Save some checks further down the line
         If cmd Is Nothing Then
             Return Nothing
         End If

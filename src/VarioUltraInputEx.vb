@@ -20,7 +20,7 @@ Public Class VarioUltraInputEx
     Public Shared Event OnPotentiometer(ByVal Data As Integer)
 #Disable Warning BC42102 ' XML comment block is not well-formed
     ''' <param name="AudioFlags"></param>
-    ''' <param name="TimeStamp">Amount of time in milliseconds, has elapsed, since VarioUltra was power non in OEM mode.
+    ''' <param name="TimeStamp">Amount of time in milliseconds, has elapsed, since VarioUltra was powered on in OEM mode.
     ''' </param>
     <CLSCompliant(False)> _
     Public Shared Event OnAudio(ByVal AudioFlags As NativeConstants.AUDIO_DATA_FLAGS, ByVal TimeStamp As Long)
