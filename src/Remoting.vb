@@ -444,7 +444,7 @@ Public Class Remoting
     ''' <summary>
     ''' Takes the first whole command out of the text received so far: a JSON object, or all of the
     ''' text where it starts with no object, as "System Exit" does. Nothing while an object is still
-    ''' incomplete.
+    ''' incomplete; an object cut off by the start of the next is dropped.
     ''' </summary>
     Private Shared Function NextCommand() As String
         Dim text As String = received.ToString()
@@ -464,6 +464,11 @@ Public Class Remoting
             ElseIf text(i) = """"c Then
                 inString = True
             ElseIf text(i) = "{"c Then
+                If depth > 0 Then
+                    ' Commands hold no objects: this one was cut off, and the next starts here.
+                    received.Remove(0, i)
+                    Return NextCommand()
+                End If
                 depth += 1
             ElseIf text(i) = "}"c Then
                 depth -= 1

@@ -100,6 +100,10 @@ Public Class RemotingTests
             Assert.Contains("""DeviceType"":", peer.Expect("DeviceInfo.get_DeviceType"))
             peer.CommandInTwoWrites("DeviceInfo.get_FirmwareVersion", "null")
             Assert.Contains("""FWVersion"":""2.5.1""", peer.Expect("DeviceInfo.get_FirmwareVersion"))
+            ' A command cut off holds back none of the commands after it.
+            peer.Send(peer.CommandText("DeviceInfo.get_OSVersion", "[").TrimEnd("}"c))
+            peer.Command("DeviceInfo.get_FirmwareVersion", "null")
+            Assert.Contains("""FWVersion"":""2.5.1""", peer.Expect("DeviceInfo.get_FirmwareVersion"))
             ' The discovery lists the devices in range; the other tests expect them unlisted.
             Dim listed() As Long = Bluetooth.Devices.Keys.ToArray()
             peer.Command("Bluetooth.DiscoverDevices", "null")
